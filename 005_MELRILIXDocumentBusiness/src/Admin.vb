@@ -1,0 +1,33 @@
+Imports MELRILIX.Document.Entity.Admin
+
+Namespace Document.Business.Admin
+
+    Public Class FolderAdmin
+        Inherits ServicedComponent
+
+        Public Function GetDirectoryTemplateDetail(ByVal dirTempCode As Integer, ByVal userID As String) As DirTemplateDetailEntityList
+            Throw New NotImplementedException()
+        End Function
+
+        ''' <summary>All storage areas.</summary>
+        Public Function GetStorageArea(ByVal includeInactive As Boolean) As GlobalStorageList
+            Throw New NotImplementedException()
+        End Function
+
+        ''' <summary>The storage areas of an account's office.</summary>
+        Public Function GetStorageAreaNonAsp(ByVal accountID As Integer, ByVal officeID As Integer, ByVal includeInactive As Boolean) As GlobalStorageList
+            Throw New NotImplementedException()
+        End Function
+
+        ''' <summary>Saves the entries marked Modified.</summary>
+        Public Sub UpdateStorageArea(ByVal storageList As GlobalStorageList, ByVal userID As String)
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+    Public Class SetupAdmin
+        Inherits ServicedComponent
+    End Class
+
+End Namespace

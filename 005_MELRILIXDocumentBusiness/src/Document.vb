@@ -1,0 +1,38 @@
+Imports MELRILIX.Document.Entity.Document
+
+Namespace Document.Business.Document
+
+    Public Class DiskConfiguration
+        Inherits ServicedComponent
+
+        ''' <summary>The account's licensed disk space in MB.</summary>
+        Public Function GetAllotedDiskSpace(ByVal accountID As Integer, ByVal userID As String) As Double
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+    Public Class DocumentServices
+        Inherits ServicedComponent
+
+        Public Function GetDocumentByClient(ByVal clientGUID As String, ByVal userID As String) As DocumentMetaDataEntityList
+            Throw New NotImplementedException()
+        End Function
+
+        ''' <summary>The versions of a document; version 0 gives all of them.</summary>
+        Public Function GetDocumentVersion(ByVal documentGUID As String, ByVal version As Integer, ByVal userID As String) As DocumentVersionEntityList
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+    Public Class PortalServices
+        Inherits ServicedComponent
+
+        Public Function GetPublishApprovalDocumentList(ByVal clientGUID As String, ByVal userID As String) As PortalCheckInDocumentEntityList
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace

@@ -1,0 +1,34 @@
+Imports MELRILIX.Document.Entity.Organization
+
+Namespace Document.Business.Organization
+
+    Public Class OrganizationConfiguration
+        Inherits ServicedComponent
+
+        ''' <summary>Fills ConfigurationValue of each requested (OrganizationCode, ConfigurationName).</summary>
+        Public Function GetOrganizationConfiguration(ByVal configurationList As OrganizationConfigurationList) As OrganizationConfigurationList
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+    Public Class Organization
+        Inherits ServicedComponent
+
+        ''' <summary>The index server catalog settings: for client-portal catalogs when clientPortal is True.</summary>
+        Public Function GetCatalogCreationInfo(ByVal clientPortal As Boolean) As CatalogEntity
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+    Public Class StorageArea
+        Inherits ServicedComponent
+
+        Public Function GetStorageAreaList(ByVal officeID As Integer, ByVal organizationCode As String, ByVal userID As String) As StorageAreaList
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace
