@@ -17,7 +17,13 @@ Namespace Document.Business.Organization
 
         ''' <summary>The index server catalog settings: for client-portal catalogs when clientPortal is True.</summary>
         Public Function GetCatalogCreationInfo(ByVal clientPortal As Boolean) As CatalogEntity
-            Throw New NotImplementedException()
+            Try
+                Return New MELRILIX.Document.DAL.Organization.OrganizationDALC().GetCatalogCreationInfo(clientPortal)
+            Catch ex As Exception
+                Dim DMSLog As New DMSLogger(GetType(Organization))
+                DMSLog.LogError(ex.Message, ex)
+                Throw New ApplicationException("Get Catalog Creation Info Failed.", ex)
+            End Try
         End Function
 
     End Class
