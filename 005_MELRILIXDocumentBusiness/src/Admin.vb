@@ -6,7 +6,13 @@ Namespace Document.Business.Admin
         Inherits ServicedComponent
 
         Public Function GetDirectoryTemplateDetail(ByVal dirTempCode As Integer, ByVal userID As String) As DirTemplateDetailEntityList
-            Throw New NotImplementedException()
+            Try
+                Return New DAL.Admin.DirectoryTemplateDALC().GetDirectoryTemplateDetail(dirTempCode)
+            Catch ex As Exception
+                Dim logger As New DMSLogger(GetType(FolderAdmin))
+                logger.LogError(ex.Message, ex)
+                Throw
+            End Try
         End Function
 
         ''' <summary>All storage areas.</summary>

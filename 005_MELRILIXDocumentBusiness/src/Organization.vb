@@ -7,7 +7,13 @@ Namespace Document.Business.Organization
 
         ''' <summary>Fills ConfigurationValue of each requested (OrganizationCode, ConfigurationName).</summary>
         Public Function GetOrganizationConfiguration(ByVal configurationList As OrganizationConfigurationList) As OrganizationConfigurationList
-            Throw New NotImplementedException()
+            Try
+                Return New DAL.Organization.OrganizationConfigurationDALC().GetOrganizationConfiguration(configurationList)
+            Catch ex As Exception
+                Dim logger As New DMSLogger(GetType(OrganizationConfiguration))
+                logger.LogError(ex.Message, ex)
+                Throw
+            End Try
         End Function
 
     End Class
