@@ -16,12 +16,24 @@ Namespace Document.Business.Document
         Inherits ServicedComponent
 
         Public Function GetDocumentByClient(ByVal clientGUID As String, ByVal userID As String) As DocumentMetaDataEntityList
-            Throw New NotImplementedException()
+            Try
+                Return New MELRILIX.Document.DAL.Document.DocumentDALC().GetDocumentByClient(clientGUID)
+            Catch ex As Exception
+                Dim DMSLog As New DMSLogger(GetType(DocumentServices))
+                DMSLog.LogError(ex.Message, ex)
+                Throw New ApplicationException("Get Document By Client Failed.", ex)
+            End Try
         End Function
 
         ''' <summary>The versions of a document; version 0 gives all of them.</summary>
         Public Function GetDocumentVersion(ByVal documentGUID As String, ByVal version As Integer, ByVal userID As String) As DocumentVersionEntityList
-            Throw New NotImplementedException()
+            Try
+                Return New MELRILIX.Document.DAL.Document.DocumentDALC().GetDocumentVersion(documentGUID, version)
+            Catch ex As Exception
+                Dim DMSLog As New DMSLogger(GetType(DocumentServices))
+                DMSLog.LogError(ex.Message, ex)
+                Throw New ApplicationException("Get Document Version Failed.", ex)
+            End Try
         End Function
 
     End Class
@@ -30,7 +42,13 @@ Namespace Document.Business.Document
         Inherits ServicedComponent
 
         Public Function GetPublishApprovalDocumentList(ByVal clientGUID As String, ByVal userID As String) As PortalCheckInDocumentEntityList
-            Throw New NotImplementedException()
+            Try
+                Return New MELRILIX.Document.DAL.Document.DocumentDALC().GetPublishApprovalDocumentList(clientGUID)
+            Catch ex As Exception
+                Dim DMSLog As New DMSLogger(GetType(PortalServices))
+                DMSLog.LogError(ex.Message, ex)
+                Throw New ApplicationException("Get Publish Approval Document List Failed.", ex)
+            End Try
         End Function
 
     End Class

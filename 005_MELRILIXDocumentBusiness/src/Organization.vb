@@ -32,7 +32,13 @@ Namespace Document.Business.Organization
         Inherits ServicedComponent
 
         Public Function GetStorageAreaList(ByVal officeID As Integer, ByVal organizationCode As String, ByVal userID As String) As StorageAreaList
-            Throw New NotImplementedException()
+            Try
+                Return New MELRILIX.Document.DAL.Admin.StorageAreaDALC().GetStorageAreaList(officeID, organizationCode)
+            Catch ex As Exception
+                Dim DMSLog As New DMSLogger(GetType(StorageArea))
+                DMSLog.LogError(ex.Message, ex)
+                Throw New ApplicationException("Get Storage Area List Failed.", ex)
+            End Try
         End Function
 
     End Class
