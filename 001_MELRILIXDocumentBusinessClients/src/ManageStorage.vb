@@ -436,7 +436,7 @@ Public Class ManageStorage
             End If
             ' From here on newStoragePath is the client's own folder, target\clientGUID, not
             ' the storage area passed in.
-            newStoragePath = System.IO.Path.Combine(newStoragePath, clientGUID)
+            newStoragePath &= "\" & clientGUID
             If Not Directory.Exists(newStoragePath) Then
                 Directory.CreateDirectory(newStoragePath)
             End If
