@@ -6,20 +6,6 @@ Public Class ClientTests
 
     Private Shared ReadOnly Rnd As New Random()
 
-    ''' <summary>
-    ''' Under Mono the first SOAP proxy (Clients.Add creates the client data service's) starts
-    ''' System.Web, whose WebConfigurationManager.Init puts the web.config hierarchy in place of the
-    ''' program's config for good: connection string and settings vanish. Making that switch first
-    ''' and then putting the program's config back keeps it, as Init runs only once.
-    ''' </summary>
-    Friend Shared Sub KeepProgramConfig()
-        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
-        Type.GetType("System.Web.Configuration.WebConfigurationManager, System.Web, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a") _
-            .GetMethod("Init", flags).Invoke(Nothing, Nothing)
-        Dim manager As Type = GetType(System.Configuration.ConfigurationManager)
-        manager.GetMethod("ChangeConfigurationSystem", flags).Invoke(Nothing, {Activator.CreateInstance(manager.Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True)})
-    End Sub
-
     Public Sub New()
         KeepProgramConfig()
     End Sub

@@ -71,10 +71,16 @@ Public Module TestSupport
         Dim config As System.Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
         config.AppSettings.Settings("DocumentVersion").Value = version
         config.Save(ConfigurationSaveMode.Modified)
-        ' Under Mono, RefreshSection does nothing, and the first use of System.Web (any SOAP proxy)
-        ' puts a web configuration system, which finds no Web.config here, in place of the program's:
-        ' System.Web is started here, then a new program configuration system, which reads the file
-        ' afresh, is put back.
+        KeepProgramConfig()
+    End Sub
+
+    ''' <summary>
+    ''' Under Mono, in the test host's AppDomain, the first use of System.Web (any SOAP proxy)
+    ''' puts a web configuration system, which finds no Web.config, in place of the program's,
+    ''' and RefreshSection does nothing. This starts System.Web, then puts back a new program
+    ''' configuration system, which reads the config file afresh.
+    ''' </summary>
+    Public Sub KeepProgramConfig()
         Dim webPath As String = System.Web.HttpRuntime.AppDomainAppVirtualPath
         GetType(ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing,
             Activator.CreateInstance(GetType(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True))
