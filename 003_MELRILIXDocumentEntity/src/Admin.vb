@@ -32,7 +32,11 @@ Namespace Admin
         End Function
     End Class
 
+    ''' <summary>The message of an event: subject and body with smart tags; recipients separated by commas.</summary>
     Public Class EmailConfigEntity
+        Public Property Subject As String
+        Public Property Body As String
+        Public Property Recipients As String
     End Class
 
 End Namespace

@@ -7,7 +7,13 @@ Namespace Document.Business.Document
 
         ''' <summary>The account's licensed disk space in MB.</summary>
         Public Function GetAllotedDiskSpace(ByVal accountID As Integer, ByVal userID As String) As Double
-            Throw New NotImplementedException()
+            Try
+                Return New MELRILIX.Document.DAL.Document.DiskConfigurationDALC().GetAllotedDiskSpace(accountID)
+            Catch ex As Exception
+                Dim DMSLog As New DMSLogger(GetType(DiskConfiguration))
+                DMSLog.LogError(ex.Message, ex)
+                Throw
+            End Try
         End Function
 
     End Class
