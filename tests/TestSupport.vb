@@ -72,6 +72,22 @@ Public Module TestSupport
         config.AppSettings.Settings("DocumentVersion").Value = version
         config.Save(ConfigurationSaveMode.Modified)
         ConfigurationManager.RefreshSection("appSettings")
+        ReloadConfig()
+    End Sub
+
+    ''' <summary>
+    ''' Has the components read the calling program's config afresh, under Mono: its RefreshSection
+    ''' does nothing, and its System.Web, started by the first SOAP proxy (the index server's), puts
+    ''' the web.config hierarchy in place of the program's config for good (mono/mono#20205), so the
+    ''' connection string, settings and mail settings vanish. System.Web is started here first, as
+    ''' it makes that switch only once; then a new reader of the program's config is put in place.
+    ''' </summary>
+    Public Sub ReloadConfig()
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        Type.GetType("System.Web.Configuration.WebConfigurationManager, System.Web, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a") _
+            .GetMethod("Init", flags).Invoke(Nothing, Nothing)
+        Dim programConfig As Object = Activator.CreateInstance(GetType(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True)
+        GetType(ConfigurationManager).GetMethod("ChangeConfigurationSystem", flags).Invoke(Nothing, {programConfig})
     End Sub
 
 End Module
