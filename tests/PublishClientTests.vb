@@ -16,7 +16,7 @@ Public Class PublishClientTests
     End Sub
 
     Private Class Portal
-        Public ClientGUID, Org, Folder As String
+        Public ClientGUID, Name, Org, Folder As String
         Public Account, Code As Integer
     End Class
 
@@ -24,16 +24,17 @@ Public Class PublishClientTests
     Private Shared Function NewClient() As Portal
         Dim p As New Portal With {.ClientGUID = Guid.NewGuid().ToString(), .Account = Rnd.Next(100000, 999999), .Folder = NewFolder() & "\clients\C1"}
         p.Org = "O" & p.Account
+        p.Name = "Smith " & Guid.NewGuid().ToString("N")
         RunSql("insert into client (client_guid, account_id, client_id, name1) values (:'g', :'a', :'i', :'n');" &
                "insert into document_client (client_guid, organization_code, office_id, document_path) values (:'g', :'o', 1, :'f');",
-               "g", p.ClientGUID, "a", p.Account, "i", "C" & p.Account, "n", "Smith " & p.Account, "o", p.Org, "f", p.Folder)
+               "g", p.ClientGUID, "a", p.Account, "i", "C" & p.Account, "n", p.Name, "o", p.Org, "f", p.Folder)
         Return p
     End Function
 
     ''' <summary>Publishes the client as a calling program does; returns the caller's ClientCreateData.</summary>
     Private Shared Function Publish(ByVal p As Portal, ByVal clientArea As Boolean, ByVal diskCost As Double) As PublishClientCreateEntity
         Dim list As New PublishClientList()
-        list.Add(New PublishClientEntity With {.ClientGUID = p.ClientGUID, .ClientID = "C" & p.Account, .ClientName = "Smith " & p.Account,
+        list.Add(New PublishClientEntity With {.ClientGUID = p.ClientGUID, .ClientID = "C" & p.Account, .ClientName = p.Name,
                                                .OrganizationCode = p.Org, .DiskCost = diskCost, .ClientArea = clientArea, .Clientareadir = p.Folder})
         Dim apps As New ClientPortal.Entity.Admin.FileAppsEntityList()
         apps.Add(New ClientPortal.Entity.Admin.FileAppsEntity With {.AccountID = p.Account, .FileExtension = "pdf", .ApplicationName = "Reader"})
@@ -98,9 +99,9 @@ Public Class PublishClientTests
             "(select string_agg(configuration_name || ' ' || configuration_value, ';') from cp_system_config where organization_code = :'c'), " &
             "(select string_agg(search_name || ' ' || search_fields, ';' order by search_name) from cp_search_config where organization_code = :'c'), " &
             "(select search_fields from cp_quick_search where organization_code = :'c')", "c", code))
-        Dim mail As String = MailsMentioning("Portal " & code & " for").Single()
-        Assert.Contains("Portal " & code & " for C" & p.Account & " Smith " & p.Account & " of Acme", mail)
-        Assert.Contains("Subject: New client Smith " & p.Account, mail)
+        Dim mail As String = MailsMentioning(p.Name).Single()
+        Assert.Contains("Portal " & code & " for C" & p.Account & " " & p.Name & " of Acme", mail)
+        Assert.Contains("Subject: New client " & p.Name, mail)
         Assert.Contains("office@example.com", mail)
         Assert.Contains("clerk@example.com", mail)
         Assert.Contains(IndexServerCalls(), Function(l) l.StartsWith("CreateCatalog") AndAlso l.Contains(vbTab & "CatalogName=CP_" & p.Account & vbTab) _
@@ -109,7 +110,7 @@ Public Class PublishClientTests
         ' An organization without the event configured gets no notification.
         Dim other As Portal = NewClient()
         Publish(other, True, 10)
-        Assert.Empty(MailsMentioning("Smith " & other.Account))
+        Assert.Empty(MailsMentioning(other.Name))
     End Sub
 
     <Fact>
