@@ -1,6 +1,6 @@
 ''' <summary>
 ''' ManageStorage's jobs on storage areas, documents, versions and files made under a temporary
-''' folder. Clients are put in as rows (client, document_client) for now.
+''' folder. Clients are added through Clients.
 ''' </summary>
 Public Class ManageStorageTests
     Implements IDisposable
@@ -28,13 +28,14 @@ Public Class ManageStorageTests
         End Get
     End Property
 
-    ''' <summary>A client of the account (unless another is given) whose folder is folder\GUID.</summary>
+    ''' <summary>A client of the account (unless another is given), added through Clients; its folder is folder\GUID.</summary>
     Private Function AddClient(ByVal org As String, ByVal folder As String, ByVal diskCost As Double, Optional ByVal account As Integer = 0) As String
-        Dim client As String = Guid.NewGuid().ToString()
-        RunSql("insert into client (client_guid, account_id, client_id, name1) values (:'g', :'a', :'id', 'Storage test');" &
-               "insert into document_client (client_guid, organization_code, office_id, document_path, disk_cost) values (:'g', :'org', 1, :'p', :'c')",
-               "g", client, "a", If(account = 0, accountID, account), "id", client.Substring(0, 8), "org", org, "p", folder & "\" & client, "c", diskCost)
-        Return client
+        account = If(account = 0, accountID, account)
+        Dim document As ClientDocumentEntity = ClientTests.NewDocument(account, 1, folder)
+        document.OrganizationCode = org
+        document.DocumentPath = folder
+        document.DiskCost = diskCost
+        Return New Clients().Add(ClientTests.NewClient(account, "Storage test", "S" & Guid.NewGuid().ToString("N").Substring(0, 8)), document, "tester", False)
     End Function
 
     ''' <summary>A document of the client with one version per file, each file written in folder.</summary>

@@ -1,9 +1,9 @@
 Imports System.Configuration
 
 ''' <summary>
-''' Jobs of PublishClient. The client and its document record are put in with SQL (the client
-''' insert procedures come with another issue); portal documents, the licensed space, the e-mail
-''' configuration and the index server catalog settings too, as no public job creates them.
+''' Jobs of PublishClient on clients added through Clients. Portal documents, the licensed space,
+''' the e-mail configuration and the index server catalog settings are put in with SQL, as no
+''' public job creates them.
 ''' </summary>
 Public Class PublishClientTests
 
@@ -19,14 +19,12 @@ Public Class PublishClientTests
         Public Account, Code As Integer
     End Class
 
-    ''' <summary>A new client; its client-area folder path lies under a new temporary folder.</summary>
+    ''' <summary>A new client added through Clients; its client-area folder path lies under a new temporary folder.</summary>
     Private Shared Function NewClient() As Portal
-        Dim p As New Portal With {.ClientGUID = Guid.NewGuid().ToString(), .Account = Rnd.Next(100000, 999999), .Folder = NewFolder() & "\clients\C1"}
-        p.Org = "O" & p.Account
+        Dim p As New Portal With {.Account = Rnd.Next(100000, 999999), .Folder = NewFolder() & "\clients\C1"}
+        p.Org = p.Account & "-01"
         p.Name = "Smith " & Guid.NewGuid().ToString("N")
-        RunSql("insert into client (client_guid, account_id, client_id, name1) values (:'g', :'a', :'i', :'n');" &
-               "insert into document_client (client_guid, organization_code, office_id, document_path) values (:'g', :'o', 1, :'f');",
-               "g", p.ClientGUID, "a", p.Account, "i", "C" & p.Account, "n", p.Name, "o", p.Org, "f", p.Folder)
+        p.ClientGUID = ClientTests.AddClient(p.Account, 1, p.Name, "C" & p.Account, NewFolder())
         Return p
     End Function
 
