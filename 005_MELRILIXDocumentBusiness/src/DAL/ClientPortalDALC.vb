@@ -6,26 +6,11 @@ Namespace Document.DAL.ClientPortal
     ''' <summary>The client portal's settings, security groups and users.</summary>
     <Transaction(TransactionOption.Supported)>
     Public Class ClientPortalDALC
-        Inherits PfxBaseService
-
-        ''' <summary>The entity as XmlSerializer writes it, root element only.</summary>
-        Private Function BuildXml(ByVal data As Object) As String
-            Dim stream As New MemoryStream()
-            Dim xmls As New XmlSerializer(data.GetType())
-            xmls.Serialize(stream, data)
-            stream.Position = 0
-            Dim oReader As New XmlTextReader(stream)
-            oReader.MoveToContent()
-            BuildXml = oReader.ReadOuterXml()
-            oReader.Close()
-        End Function
+        Inherits DALCBase
 
         ''' <summary>Runs a procedure whose one parameter @XmlInput is the entity's XML.</summary>
         Private Sub ExecuteXmlInput(ByVal spName As String, ByVal data As Object)
-            Dim oParams(0) As SqlParameter
-            oParams(0) = New SqlParameter("@XmlInput", SqlDbType.Text)
-            oParams(0).Value = BuildXml(data)
-            ExecuteNonQuery(Connection.ConnectionString, spName, oParams)
+            ExecuteNonQuery(Connection.ConnectionString, spName, {Parameter("@XmlInput", SqlDbType.Text, BuildXml(data))})
         End Sub
 
         Public Sub AddFileAppsList(ByVal fileAppsList As FileAppsEntityList)
@@ -50,26 +35,11 @@ Namespace Document.DAL.ClientPortal
         End Sub
 
         Public Sub AddDefaultSecurityGroup(ByVal organizationCode As String)
-            Dim oParams(0) As SqlParameter
-            oParams(0) = New SqlParameter("@OrganizationCode", SqlDbType.VarChar, 15)
-            oParams(0).Value = organizationCode
-            ExecuteNonQuery(Connection.ConnectionString, "spCP_DefaultSecurityGroupInsert", oParams)
+            ExecuteNonQuery(Connection.ConnectionString, "spCP_DefaultSecurityGroupInsert", {Parameter("@OrganizationCode", SqlDbType.VarChar, organizationCode)})
         End Sub
 
         Public Function GetSecurityGroup(ByVal organizationCode As String) As AccessGroupList
-            Dim oReader As XmlReader = Nothing
-            Dim oParams(0) As SqlParameter
-            Try
-                oParams(0) = New SqlParameter("@OrganizationCode", SqlDbType.VarChar, 15)
-                oParams(0).Value = organizationCode
-                oReader = ExecuteXmlReaderPfx(Connection.ConnectionString, "spCP_SecurityGroupGet", oParams)
-                Return CType(New XmlSerializer(GetType(AccessGroupList)).Deserialize(oReader), AccessGroupList)
-            Finally
-                If Not oReader Is Nothing Then
-                    oReader.Close()
-                End If
-                CloseConnection()
-            End Try
+            Return ReadXml(Of AccessGroupList)("spCP_SecurityGroupGet", {Parameter("@OrganizationCode", SqlDbType.VarChar, organizationCode)})
         End Function
 
     End Class
