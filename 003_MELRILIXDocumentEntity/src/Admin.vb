@@ -10,7 +10,7 @@ Namespace Admin
         Inherits List(Of DirTemplateDetailEntity)
     End Class
 
-    ''' <summary>A storage area: a root folder for client documents with its size and usage in bytes.</summary>
+    ''' <summary>A storage area: a root folder for client documents with its size and usage in MB.</summary>
     Public Class GlobalStorageEntity
         Public Property SerialNo As Integer
         Public Property StorageName As String

@@ -49,7 +49,7 @@ Namespace Client
         Public Property MELRILIXClientIDList As MELRILIXClientIDEntityList
         Public Property Memo As ClientMemoEntity
         Public Property udfList As UDFValueEntityList
-        ''' <summary>Disk space the client's documents take, in bytes.</summary>
+        ''' <summary>Disk space the client's documents take.</summary>
         Public Property DiskCost As Double
     End Class
 
