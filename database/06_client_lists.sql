@@ -28,13 +28,6 @@ create table client_directory (
     is_caseware    boolean not null default false
 );
 
--- Members of client groups; the client group tables may already hold this one.
-create table if not exists client_group_member (
-    client_group_guid uuid not null,
-    client_guid       uuid not null references client on delete cascade,
-    primary key (client_group_guid, client_guid)
-);
-
 -- The client's folder entries; with caseware other than 0 only those marked CaseWare.
 create function spdoc_clientdirectorytemplateget(clientguid text, caseware int) returns text language sql stable as $$
     select xmlelement(name "ArrayOfDirTemplateDetailEntity",

@@ -21,16 +21,12 @@ for f in "$root"/database/*.sql; do
   PGPASSWORD=melrilix psql -q -h 127.0.0.1 -U melrilix -d "$db" -v ON_ERROR_STOP=1 -f "$f" >/dev/null
 done
 
-for p in "$run"/*.pid; do
-  [ -f "$p" ] && kill "$(cat "$p")" 2>/dev/null || true
-  rm -f "$p"
-done
 pg="Host=127.0.0.1;Port=5432;Username=melrilix;Password=melrilix;Database=$db"
 start() { # name port args...
   local name=$1 port=$2; shift 2
+  pkill -f "$name.dll $port " && sleep 1 || true
   dotnet build "$here/$name/$name.vbproj" -c Release -o "$run/$name" -v q -nologo >/dev/null
   nohup dotnet "$run/$name/$name.dll" "$port" "$@" >"$run/$name.log" 2>&1 &
-  echo $! >"$run/$name.pid"
   for _ in $(seq 1 100); do
     (exec 3<>/dev/tcp/127.0.0.1/"$port") 2>/dev/null && return 0
     sleep 0.2
