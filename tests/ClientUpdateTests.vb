@@ -19,17 +19,17 @@ Public Class ClientUpdateTests
         Dim folder As String = NewFolder()
         Dim guid As String = ClientTests.AddClient(ClientTests.NewAccount(), 1, "Old", "O1", folder, caseWare:=True)
         Dim client As ClientEntity = clients.GetClientInfo(guid, "tester")
-        client.commonInfo.Name1 = "New"
+        client.commonInfo.Name1 = "New & Co"
         client.commonInfo.id.NewId = "N1"
         Dim document As ClientDocumentEntity = clients.GetClientDocumentInfo(guid, "tester")
-        document.UnmanagedPath = folder & "\unmanaged\New - N1"
+        document.UnmanagedPath = folder & "\unmanaged\New & Co - N1"
         clients.Update(client, document, "tester")
 
         client = clients.GetClientInfo(guid, "tester")
         document = clients.GetClientDocumentInfo(guid, "tester")
-        Assert.Equal({"New", "N1", "New", "N1", folder & "\unmanaged\New - N1"},
+        Assert.Equal({"New & Co", "N1", "New & Co", "N1", folder & "\unmanaged\New & Co - N1"},
                      {client.commonInfo.Name1, client.commonInfo.id.NewId, document.Name1, document.ClientID, document.UnmanagedPath})
-        Assert.True(Directory.Exists(Path.Combine(folder, "unmanaged", "New - N1")))
+        Assert.True(Directory.Exists(Path.Combine(folder, "unmanaged", "New & Co - N1")))
         Assert.False(Directory.Exists(Path.Combine(folder, "unmanaged", "Old - O1")))
     End Sub
 
