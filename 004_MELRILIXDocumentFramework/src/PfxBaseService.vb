@@ -50,8 +50,7 @@ Namespace PfxBaseServices
 
         Protected Function ExecuteNonQuery(ByVal connectionString As String, ByVal spName As String, ByVal parms As SqlParameter()) As Integer
             Using ownConnection As New SqlConnection(connectionString)
-                ownConnection.Open()
-                Return CreateCommand(ownConnection, spName, parms).ExecuteNonQuery()
+                Return ExecuteNonQuery(ownConnection, spName, parms)
             End Using
         End Function
 
@@ -82,8 +81,7 @@ Namespace PfxBaseServices
         ''' <summary>Runs a procedure and returns the text of its rows.</summary>
         Protected Function ExecuteStoredProcXml(ByVal connectionString As String, ByVal spName As String, ByVal parms As SqlParameter()) As String
             Using ownConnection As New SqlConnection(connectionString)
-                ownConnection.Open()
-                Using reader As SqlDataReader = CreateCommand(ownConnection, spName, parms).ExecuteReader()
+                Using reader As SqlDataReader = ExecuteReader(ownConnection, spName, parms)
                     Return ConcatReader(reader)
                 End Using
             End Using
