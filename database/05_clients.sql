@@ -85,7 +85,7 @@ create function spdoc_documentclientinsert(xmlinput text, userid text) returns v
 begin
     insert into document_client (client_guid, organization_code, office_id, document_path, unmanaged_path,
                                  directory_template_key, melrilix_client_id, disk_cost)
-    select x.client_guid, x.organization_code, coalesce(x.office_id, 0), x.document_path, x.unmanaged_path,
+    select x.client_guid, x.organization_code, coalesce(x.office_id, 0), x.document_path, coalesce(x.unmanaged_path, ''),
            coalesce(x.directory_template_key, 0), coalesce(x.melrilix_client_id, ''), coalesce(x.disk_cost, 0)
     from xmltable('/ClientDocumentEntity' passing (xmlinput::xml) columns
              client_guid uuid path 'ClientGUID', organization_code text path 'OrganizationCode',

@@ -103,7 +103,7 @@ create table email_configuration (
 create function spcp_clientportalpublishinsert(xmlinput text) returns void
 language sql as $$
     insert into cp_publish_client (client_guid, client_id, client_name, organization_code, disk_cost, client_area, clientareadir)
-    select x.client_guid, x.client_id, x.client_name, x.organization_code, x.disk_cost, x.client_area, x.clientareadir
+    select x.client_guid, x.client_id, x.client_name, x.organization_code, x.disk_cost, x.client_area, coalesce(x.clientareadir, '')
     from xmltable('/ArrayOfPublishClientEntity/PublishClientEntity' passing (xmlinput::xml) columns
              client_guid uuid path 'ClientGUID', client_id text path 'ClientID', client_name text path 'ClientName',
              organization_code text path 'OrganizationCode', disk_cost double precision path 'DiskCost' default 0,
@@ -115,7 +115,7 @@ create function spcp_clientportalpublishupdate(xmlinput text) returns void
 language sql as $$
     update cp_publish_client p
     set client_id = x.client_id, client_name = x.client_name, disk_cost = x.disk_cost,
-        client_area = x.client_area, clientareadir = x.clientareadir
+        client_area = x.client_area, clientareadir = coalesce(x.clientareadir, '')
     from xmltable('/ArrayOfPublishClientEntity/PublishClientEntity' passing (xmlinput::xml) columns
              client_guid uuid path 'ClientGUID', client_id text path 'ClientID', client_name text path 'ClientName',
              disk_cost double precision path 'DiskCost' default 0, client_area boolean path 'ClientArea' default false,

@@ -3,7 +3,7 @@
 create function spdoc_documentclientupdate(xmlinput text, userid text) returns void language plpgsql as $$
 begin
     update document_client d
-       set document_path = coalesce(x.document_path, d.document_path), unmanaged_path = x.unmanaged_path,
+       set document_path = coalesce(x.document_path, d.document_path), unmanaged_path = coalesce(x.unmanaged_path, ''),
            melrilix_client_id = coalesce(x.melrilix_client_id, ''), last_updated = now()
       from xmltable('/ClientDocumentEntity' passing (xmlinput::xml) columns
                client_guid uuid path 'ClientGUID', document_path text path 'DocumentPath',

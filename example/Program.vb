@@ -29,7 +29,6 @@ Module Program
         document.OrganizationCode = organizationCode
         document.OfficeID = officeID
         document.DocumentPath = args(0)
-        document.UnmanagedPath = args(0)
         document.MELRILIXClientID = ""
         document.MELRILIXClientIDList = New MELRILIXClientIDEntityList()
         document.Memo = New ClientMemoEntity()

@@ -133,4 +133,19 @@ Public Class ClientTests
         Assert.True(clients.ClientIDExists("K1", Nothing, account, "tester"))
     End Sub
 
+    <Fact>
+    Public Sub AClientWithNoUnmanagedPathIsUpdatedAndDeleted()
+        Dim account As Integer = NewAccount(), folder As String = NewFolder(), clients As New Clients()
+        Dim document As ClientDocumentEntity = NewDocument(account, 1, folder)
+        document.UnmanagedPath = Nothing
+        Dim guid As String = clients.Add(NewClient(account, "Lambda", "L1"), document, "tester", False)
+        document = clients.GetClientDocumentInfo(guid, "tester")
+        Assert.Equal("", document.UnmanagedPath)
+        document.UnmanagedPath = Nothing
+        clients.Update(clients.GetClientInfo(guid, "tester"), document, "tester")
+        clients.Delete(guid, False, "tester")
+        Assert.False(Directory.Exists(Path.Combine(folder, "docs", guid)))
+        Assert.False(clients.ClientIDExists("L1", Nothing, account, "tester"))
+    End Sub
+
 End Class

@@ -58,6 +58,11 @@ Public Class ManageStorageTests
                       "n", name, "p", path, "s", sizeMB, "u", usedMB, "a", accountID)
     End Function
 
+    ''' <summary>Each storage area of the account with its usage in MB, as "S=6 T=12".</summary>
+    Private Function AreaUsage() As String
+        Return RunSql("select string_agg(storage_name || '=' || disk_size_used / 1048576, ' ' order by serial_no) from storage_area where account_id = :'a'", "a", accountID)
+    End Function
+
     Private Shared Function FileNames(ByVal folder As String) As String()
         Return Directory.GetFiles(folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray()
     End Function
@@ -121,20 +126,30 @@ Public Class ManageStorageTests
     End Sub
 
     <Fact>
-    Public Sub AspMoveIsRefusedWithoutRoomAndBooksTheUsageWhenItFits()
+    Public Sub AspMoveIsRefusedWithoutRoomAndBooksTheUsageOnceWhenItFits()
         SetDocumentVersion("ASP")
         AddArea("S", root & "\s", 100, 8)
         AddArea("F", root & "\f", 100, 99)
         AddArea("T", root & "\t", 100, 10)
+        Dim target As String = root & "\t\Docs\" & accountID
         Dim client As String = AddClient(accountID & "-01", root & "\s\Docs\" & accountID, 2 * 1048576)
         AddDocument(client, root & "\s\Docs\" & accountID & "\" & client, "N", "N", False, "v.txt")
         Dim message As String = "as given"
 
         Dim refused = Assert.Throws(Of DocumentException)(Sub() storage.MoveClient(client, root & "\f\Docs\" & accountID, message, "tester"))
         Assert.Equal("Target storage area does not have enough space for existing client storage.", refused.Message)
-        storage.MoveClient(client, root & "\t\Docs\" & accountID, message, "tester")
+        storage.MoveClient(client, target, message, "tester")
+        Assert.Equal("S=6 F=99 T=12", AreaUsage())
 
-        Assert.Equal("S=6 F=99 T=12", RunSql("select string_agg(storage_name || '=' || disk_size_used / 1048576, ' ' order by serial_no) from storage_area where account_id = :'a'", "a", accountID))
+        ' A second move to the area the client is in copies nothing and sends no index call.
+        File.Delete(target & "\" & client & "\v.txt")
+        Dim calls As Integer = IndexServerCalls().Length
+        storage.MoveClient(client, target, message, "tester")
+        Assert.Empty(FileNames(target & "\" & client))
+        Assert.Equal(target & "\" & client, New Clients().GetClientDocumentInfo(client, "tester").DocumentPath)
+        Assert.Equal("S=6 F=99 T=12", AreaUsage())
+        Assert.Equal(calls, IndexServerCalls().Length)
+        Assert.Equal("as given", message)
     End Sub
 
     <Fact>
@@ -161,6 +176,28 @@ Public Class ManageStorageTests
         Assert.Equal(newCompany & " " & newArea & " T", RunSql("select storage_area_path || ' ' || serial_no || ' ' || storage_name from company_storage where organization_code = :'org'", "org", org))
         Assert.Contains(MoveLine(newCompany, oldCompany), IndexServerCalls())
         Assert.Equal("as given", message)
+    End Sub
+
+    <Fact>
+    Public Sub AspMoveCompanyBooksTheClientsUsageInMBOnce()
+        SetDocumentVersion("ASP")
+        Dim org As String = accountID & "-01"
+        Dim oldCompany As String = root & "\s\Docs\" & accountID
+        Dim oldArea As String = AddArea("S", root & "\s", 100, 10)
+        AddArea("T", root & "\t", 100, 20)
+        RunSql("insert into company_storage (organization_code, office_id, storage_area_path, serial_no, storage_name) values (:'org', 1, :'p', :'n', 'S')",
+               "org", org, "p", oldCompany, "n", oldArea)
+        For Each megabytes As Integer In {1, 2}
+            Dim client As String = AddClient(org, oldCompany, megabytes * 1048576)
+            AddDocument(client, oldCompany & "\" & client, "N", "N", False, "v.txt")
+        Next
+        Dim message As String = "as given"
+
+        storage.MoveCompany(org, 1, root & "\t\Docs\" & accountID, message, "tester")
+        Assert.Equal("S=7 T=23", AreaUsage())
+
+        storage.MoveCompany(org, 1, root & "\t\Docs\" & accountID, message, "tester")
+        Assert.Equal("S=7 T=23", AreaUsage())
     End Sub
 
     <Fact>

@@ -152,6 +152,20 @@ Public Class PublishClientTests
     End Sub
 
     <Fact>
+    Public Sub APortalWithNoFolderIsUpdatedAndDeleted()
+        Dim p As Portal = NewClient()
+        p.Folder = Nothing
+        Dim pc As New PublishClient()
+        Publish(p, False, 10)
+        Dim list As PublishClientList = pc.GetPublishClient(p.ClientGUID, UserId)
+        list(0).DiskCost = 20
+        pc.Update(list, p.Account, UserId)
+        Assert.Equal(20, pc.GetPublishClient(p.ClientGUID, UserId)(0).DiskCost)
+        pc.DeleteClientPortal(New Guid(p.ClientGUID), UserId)
+        Assert.Empty(pc.GetPublishClient(p.ClientGUID, UserId))
+    End Sub
+
+    <Fact>
     Public Sub DeleteClientPortalRemovesPortalAndFolder()
         Dim p As Portal = NewClient()
         Dim pc As New PublishClient()

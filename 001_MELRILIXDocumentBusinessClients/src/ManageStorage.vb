@@ -144,7 +144,7 @@ Public Class ManageStorage
 
             ' The client folder at the target is always newStoragePath\clientGUID. If the
             ' stored path already equals it, the client counts as moved and nothing is copied.
-            If oldStorgePath <> System.IO.Path.Combine(newStoragePath, clientGUID) Then
+            If oldStorgePath <> newStoragePath & "\" & clientGUID Then
                 storageDiskSpaceAvailable = Me.MoveDocumentFile(clientGUID, newStoragePath, "Client", oldStorgePath, totalUsedDSpace, globalSerialNo, accountID, officeID, userID)
                 If storageDiskSpaceAvailable Then
                     ' Earlier failure rows for this client are cleared only after the copy
@@ -166,7 +166,7 @@ Public Class ManageStorage
 
                     End Try
                 End If
-            ElseIf oldStorgePath = System.IO.Path.Combine(newStoragePath, clientGUID) Then
+            ElseIf oldStorgePath = newStoragePath & "\" & clientGUID Then
                 isCreated = True
             End If
 
@@ -316,11 +316,12 @@ Public Class ManageStorage
                 For clientIndex = 0 To clientEntityList.Count - 1
                     clientGUID = clientEntityList(clientIndex).ClientGUID()
                     clientPath = clientEntityList(clientIndex).DocumentPath.ToString.Trim
-                    ' Each client's own DiskCost, scaled the same way, replaces the company
-                    ' total as the amount booked for that client, for example 1536 gives 1.50.
-                    totalUsedDSpace = Format((clientEntityList(clientIndex).DiskCost / 1024), "#.00")
+                    ' Each client's own DiskCost, in bytes, is scaled to MB as in
+                    ' GetClientUsedDiskSpace and replaces the company total as the amount booked
+                    ' for that client, for example 1,572,864 gives 1.50.
+                    totalUsedDSpace = Format((clientEntityList(clientIndex).DiskCost / 1024 / 1024), "#.00")
 
-                    If clientPath <> System.IO.Path.Combine(newStoragePath, clientGUID) Then
+                    If clientPath <> newStoragePath & "\" & clientGUID Then
 
                         isFileMoved = MoveDocumentFile(clientGUID, newStoragePath, "Company", clientPath, totalUsedDSpace, globalSerialNo, accountID, officeID, userID)
 
@@ -333,7 +334,7 @@ Public Class ManageStorage
                             isCreateFailed = True
                         End If
                         isCreate = True
-                    ElseIf clientPath = System.IO.Path.Combine(newStoragePath, clientGUID) Then
+                    ElseIf clientPath = newStoragePath & "\" & clientGUID Then
                         iscompanyCreated = True
                     End If
                 Next
