@@ -61,7 +61,7 @@ Public Class ClientGroupTests
         Assert.Equal("Family Smith", info.Name)
         Assert.Equal(members.OrderBy(Function(m) m), info.GroupMemberList.Select(Function(m) m.ClientGUID).OrderBy(Function(m) m))
 
-        groups.Delete(group.ClientGroupGUID, "tester")
+        Assert.True(groups.Delete(group.ClientGroupGUID, "tester"))
         Assert.Empty(groups.GetClientGroupList(account, "tester"))
     End Sub
 

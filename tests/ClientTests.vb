@@ -121,6 +121,7 @@ Public Class ClientTests
         Dim gone As String = AddClient(account, 1, "Iota", "I1", folder, caseWare:=True)
         Dim kept As String = AddClient(account, 1, "Kappa", "K1", folder, caseWare:=True)
         RunSql("insert into document (document_guid, client_guid) values (gen_random_uuid(), :'c')", "c", kept)
+        File.WriteAllText(Path.Combine(folder, "docs", kept, "letter.txt"), "kept")
         clients.Delete(gone, False, "tester")
         Assert.False(Directory.Exists(Path.Combine(folder, "docs", gone)))
         Assert.False(Directory.Exists(Path.Combine(folder, "unmanaged", "Iota - I1")))
@@ -128,7 +129,7 @@ Public Class ClientTests
         Dim ex = Assert.Throws(Of ApplicationException)(Function() clients.Delete(kept, False, "tester"))
         ' Mono's SqlException.Message repeats the error's text on a second line.
         Assert.All(ex.Message.Split(ControlChars.Lf), Sub(line) Assert.Equal("The client cannot be deleted because it still has documents.", line))
-        Assert.True(Directory.Exists(Path.Combine(folder, "docs", kept)))
+        Assert.True(File.Exists(Path.Combine(folder, "docs", kept, "letter.txt")))
         Assert.True(Directory.Exists(Path.Combine(folder, "unmanaged", "Kappa - K1")))
         Assert.True(clients.ClientIDExists("K1", Nothing, account, "tester"))
     End Sub

@@ -120,6 +120,8 @@ Public Class ManageStorageTests
 
         Assert.Throws(Of DocumentException)(Sub() storage.MoveClient(client, newFolder, message, "tester"))
 
+        ' The failure row is kept: the vote stays the helper's commit.
+        Assert.Equal(EnterpriseServices.TransactionVote.Commit, EnterpriseServices.ContextUtil.MyTransactionVote)
         Assert.Equal(document & " 2 gone.txt", RunSql("select document_guid || ' ' || version || ' ' || document_name from temp_manage_storage where client_guid = :'g'", "g", client))
         Assert.False(Directory.Exists(newFolder & "\" & client))
         Assert.Equal(oldFolder & "\" & client, New Clients().GetClientDocumentInfo(client, "tester").DocumentPath)
@@ -150,6 +152,12 @@ Public Class ManageStorageTests
         Assert.Equal("S=6 F=99 T=12", AreaUsage())
         Assert.Equal(calls, IndexServerCalls().Length)
         Assert.Equal("as given", message)
+
+        ' Refused in the area it is already in, the client keeps its folder there.
+        File.WriteAllText(target & "\" & client & "\v.txt", "v")
+        RunSql("update storage_area set disk_size_used = disk_size where account_id = :'a' and storage_name = 'T'", "a", accountID)
+        Assert.Throws(Of DocumentException)(Sub() storage.MoveClient(client, target, message, "tester"))
+        Assert.Equal({"v.txt"}, FileNames(target & "\" & client))
     End Sub
 
     <Fact>

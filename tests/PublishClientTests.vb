@@ -15,7 +15,7 @@ Public Class PublishClientTests
     End Sub
 
     Private Class Portal
-        Public ClientGUID, Name, Org, Folder As String
+        Public ClientGUID, Name, Org, Folder, Password As String
         Public Account, Code As Integer
     End Class
 
@@ -44,6 +44,7 @@ Public Class PublishClientTests
                          New ClientPortal.Entity.Admin.CP_SearchConfigEntity With {.SearchName = "Basic", .SearchFields = "Name"},
                          New ClientPortal.Entity.Admin.CP_SearchConfigEntity With {.SearchName = "Advanced", .SearchFields = "Name,Year"},
                          New ClientPortal.Entity.Admin.CP_QuickSearchEntity With {.SearchFields = "Name"}, user, "", "Acme", UserId)
+        p.Password = user.Password
         p.Code = New PublishClient().GetPublishClient(p.ClientGUID, UserId)(0).PublishCode
         Return created
     End Function
@@ -86,7 +87,8 @@ Public Class PublishClientTests
         Dim parent As String = p.Folder.Substring(0, p.Folder.LastIndexOf("\"))
         Assert.True(Directory.Exists(parent & "\Compress"))
         Dim admin As PublishUserEntity = New PublishClient().GetUserList(p.Code, UserId).Single()
-        Assert.Equal({"admin" & p.Code, "admin" & p.Code, "dms" & p.Code}, {admin.UserID, admin.FirstName, admin.Password})
+        Assert.Equal({"admin" & p.Code, "admin" & p.Code, p.Password}, {admin.UserID, admin.FirstName, admin.Password})
+        Assert.DoesNotContain(CStr(p.Code), p.Password)
         Dim code As String = CStr(p.Code)
         Assert.Equal("2|2", RunSql("select count(*), count(u.user_id) from cp_security_group g left join cp_user_group u " &
                                    "on u.organization_code = g.organization_code and u.group_code = g.group_code and u.user_id = :'u' " &
@@ -108,6 +110,7 @@ Public Class PublishClientTests
         Dim other As Portal = NewClient()
         Publish(other, True, 10)
         Assert.Empty(MailsMentioning(other.Name))
+        Assert.NotEqual(p.Password, other.Password)
     End Sub
 
     <Fact>
@@ -123,6 +126,13 @@ Public Class PublishClientTests
         End Try
         Assert.Empty(New PublishClient().GetPublishClient(p.ClientGUID, UserId))
         Assert.False(Directory.Exists(p.Folder))
+
+        ' A later step that fails leaves a client-area folder that was there before as it was.
+        Directory.CreateDirectory(p.Folder)
+        File.WriteAllText(p.Folder & "\kept.txt", "kept")
+        RunSql("insert into email_configuration values (:'o', 'newClientCreation', 'S', 'B', 'no address')", "o", p.Org)
+        Assert.Throws(Of FormatException)(Function() Publish(p, True, 10))
+        Assert.True(File.Exists(p.Folder & "\kept.txt"))
     End Sub
 
     <Fact>
@@ -171,10 +181,11 @@ Public Class PublishClientTests
         Dim pc As New PublishClient()
         Publish(p, True, 10)
         AddPortalDocument(p)
+        File.WriteAllText(p.Folder & "\kept.txt", "kept")
         Dim ex = Assert.Throws(Of ApplicationException)(Sub() pc.DeleteClientPortal(New Guid(p.ClientGUID), UserId))
         ' Mono's SqlException.Message repeats the error's text on a second line.
         Assert.All(ex.Message.Split(ControlChars.Lf), Sub(line) Assert.Equal("The client portal holds documents. Delete them before deleting the client portal.", line))
-        Assert.True(Directory.Exists(p.Folder))
+        Assert.True(File.Exists(p.Folder & "\kept.txt"))
         Assert.NotEmpty(pc.GetPublishClient(p.ClientGUID, UserId))
 
         RunSql("delete from cp_document where client_guid = :'g'", "g", p.ClientGUID)

@@ -116,6 +116,7 @@ Public Class ClientGroup
             'Call Data Layer
             ClientGroupDL.Delete(ClientGroupGUIDString, UserId)
             ContextUtil.SetComplete()
+            Return True
 
         Catch docEx As DocumentException
             ContextUtil.SetAbort()
@@ -272,8 +273,6 @@ Public Class ClientGroup
     ''' <param name="UserId">Logged in User Id.</param>
     ''' <returns>ClientGroupEntity object.</returns>
     Public Function GetClientGroupInfo(ByVal ClientGroupGUID As String, ByVal AccountId As Integer, ByVal UserID As String) As ClientGroupEntity
-        ' The Finally block here clears the data layer reference without calling Dispose, unlike
-        ' Add, Update, Delete and the list methods.
         Try
             Dim ClientGroupData As ClientGroupEntity = Nothing
             ClientGroupDL = New ClientGroupDALC
@@ -297,6 +296,7 @@ Public Class ClientGroup
 
         Finally
             If Not (IsNothing(ClientGroupDL)) Then
+                ClientGroupDL.Dispose()
                 ClientGroupDL = Nothing
             End If
             If Not (IsNothing(DMSLog)) Then
@@ -337,6 +337,7 @@ Public Class ClientGroup
             ' Add depends on this field being cleared here, which is why Add creates its own data
             ' layer object after the check.
             If Not (IsNothing(ClientGroupDL)) Then
+                ClientGroupDL.Dispose()
                 ClientGroupDL = Nothing
             End If
 

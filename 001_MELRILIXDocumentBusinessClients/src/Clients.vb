@@ -47,13 +47,13 @@ Public Class Clients
     End Sub
 
     ''' <summary>
-    ''' Results come back only through the ByRef parameters. The return value is never assigned,
-    ''' so callers always get False.
+    ''' Results come back through the ByRef parameters; the return value is True once they are
+    ''' filled.
     ''' </summary>
     Public Function GetClientsCountTemplate(ByVal officeID As Integer, ByVal organizationCode As String, ByRef clientCount As Integer, ByRef organizationTemplate As String) As Boolean
         Try
             ClientDL = New ClientDALC
-            ClientDL.GetClientsCountTemplate(officeID, organizationCode, clientCount, organizationTemplate)
+            GetClientsCountTemplate = ClientDL.GetClientsCountTemplate(officeID, organizationCode, clientCount, organizationTemplate)
             ContextUtil.SetComplete()
         Catch objEx As DocumentException
             ContextUtil.SetAbort()
@@ -108,13 +108,14 @@ Public Class Clients
             objOrgConfig = New OrganizationConfiguration()
             objOrgconfiglist = New OrganizationConfigurationList()
             'Step2. Validate the client detail before the add
-            If ClientData.commonInfo.Name1 Is Nothing OrElse ClientData.commonInfo.Name1.Trim = String.Empty Then
+            If ClientData.commonInfo.Name1 Is Nothing OrElse ClientData.commonInfo.Name1.Trim.Trim("."c) = String.Empty Then
                 ' Name and ID are checked for Nothing or blank before anything trims them,
-                ' because the trims below would fail on Nothing.
+                ' because the trims below would fail on Nothing. A value of periods alone
+                ' counts as blank, as the trims below would leave nothing of it.
                 Throw New DocumentException("Client Name is a required field.")
             End If
 
-            If ClientData.commonInfo.id.NewId Is Nothing OrElse ClientData.commonInfo.id.NewId.Trim = String.Empty Then
+            If ClientData.commonInfo.id.NewId Is Nothing OrElse ClientData.commonInfo.id.NewId.Trim.Trim("."c) = String.Empty Then
                 Throw New DocumentException("Client ID is a required field.")
             End If
             ' Trim("."c) removes periods from both ends, but only once the trimmed value ends
@@ -630,9 +631,10 @@ Public Class Clients
     End Sub
 
     ''' <summary>
-    ''' Deletes the client's folders first and the database row last. If any step throws, the
-    ''' folders already deleted are created again before the error is rethrown. Only the folder
-    ''' path is recreated, not anything deleted with it.
+    ''' Deletes the database row first and the client's folders after it, so a delete the database
+    ''' refuses leaves the folders as they were. If a later step throws, the folders already
+    ''' deleted are created again before the error is rethrown. Only the folder path is recreated,
+    ''' not anything deleted with it.
     ''' </summary>
     Public Function Delete(ByVal ClientGUID As String, ByVal DeleteClientPortal As Boolean, ByVal UserID As String) As Boolean
         Dim Deleted As Boolean
@@ -653,17 +655,17 @@ Public Class Clients
                 ClientFolderPath = oDocumentEntity.UnmanagedPath.ToString()
             End If
             'Changed For DMS-892
+            ClientDL.Delete(ClientGUID, UserID)
 
-            If ExtendedPath IsNot Nothing OrElse ExtendedPath.Trim <> String.Empty Then
+            If ExtendedPath IsNot Nothing AndAlso ExtendedPath.Trim <> String.Empty Then
                 Deleted = DeleteClientLevelFolder(ExtendedPath)
             End If
 
-            If ClientFolderPath IsNot Nothing OrElse ClientFolderPath.Trim <> String.Empty Then
+            If ClientFolderPath IsNot Nothing AndAlso ClientFolderPath.Trim <> String.Empty Then
                 DeleteUnmanaged = DeleteClientLevelFolder(ClientFolderPath)
             End If
 
             'Changed For DMS-892
-            ClientDL.Delete(ClientGUID, UserID)
             ContextUtil.SetComplete()
         Catch objEx As SqlClient.SqlException
             ContextUtil.SetAbort()

@@ -179,9 +179,14 @@ Public Class ManageStorage
             End If
 
         Catch dex As DocumentException
-            ContextUtil.SetAbort()
-            ' Removes whatever was copied to the client's target folder before the error.
-            If Directory.Exists(System.IO.Path.Combine(newStoragePath, clientGUID)) Then
+            ' As below, no abort vote after a permission or copy failure in a helper, which has
+            ' already logged it and voted commit.
+            If isNotPermissionDenied Then
+                ContextUtil.SetAbort()
+            End If
+            ' Removes whatever was copied to the client's target folder before the error, unless
+            ' that folder is the one the client is stored in.
+            If oldStorgePath <> newStoragePath & "\" & clientGUID AndAlso Directory.Exists(System.IO.Path.Combine(newStoragePath, clientGUID)) Then
                 Me.deleteClientMovedFiles(System.IO.Path.Combine(newStoragePath, clientGUID))
             End If
             dmsLog = New DMSLogger(GetType(ManageStorage))
@@ -195,7 +200,7 @@ Public Class ManageStorage
             If isNotPermissionDenied Then
                 ContextUtil.SetAbort()
             End If
-            If Directory.Exists(System.IO.Path.Combine(newStoragePath, clientGUID)) Then
+            If oldStorgePath <> newStoragePath & "\" & clientGUID AndAlso Directory.Exists(System.IO.Path.Combine(newStoragePath, clientGUID)) Then
                 Me.deleteClientMovedFiles(System.IO.Path.Combine(newStoragePath, clientGUID))
             End If
             dmsLog = New DMSLogger(GetType(ManageStorage))

@@ -140,9 +140,10 @@ Public Class PublishClient
             DirectoryPath = ClientCreateData.DirectoryPath
 
             ' The folder is made only for portals with a client area. The flag tells the catch
-            ' blocks to remove it, since a rollback cannot undo a folder.
+            ' blocks to remove it, since a rollback cannot undo a folder, and so is set only when
+            ' the folder was missing. And, not AndAlso: the Compress folder is still made.
             If PublishClientDataList.Item(0).ClientArea Then
-                DirectoryCreated = CreateDirectory(DirectoryPath)
+                DirectoryCreated = Not Directory.Exists(DirectoryPath) And CreateDirectory(DirectoryPath)
             End If
 
             If Not fileAppsEntLst Is Nothing AndAlso fileAppsEntLst.Count > 0 Then
@@ -176,9 +177,11 @@ Public Class PublishClient
             ''Adding User Administrator
             UserData.FirstName = "admin" & CStr(PortOrgCode)
             ' The administrator's user ID is derived from the portal code; code 42 gives
-            ' "admin42", with password "dms42".
+            ' "admin42". Its password is random, and the caller reads it from UserData.
             UserData.UserID = "admin" & CStr(PortOrgCode)
-            UserData.Password = "dms" & CStr(PortOrgCode)
+            Dim passwordBytes(8) As Byte
+            System.Security.Cryptography.RandomNumberGenerator.Create().GetBytes(passwordBytes)
+            UserData.Password = Convert.ToBase64String(passwordBytes)
             UserData.DocUserData.DefaultOrganization = CStr(PortOrgCode)
 
             AccessGroupListData = gpsecurity.GetSecurityGroup(CStr(PortOrgCode), UserId)
@@ -443,8 +446,8 @@ Public Class PublishClient
     ''' <summary>
     ''' Creates the client folder and also a "Compress" folder beside it in the parent. For
     ''' "D:\Portals\C1" the second folder is "D:\Portals\Compress". A blank path returns False. It
-    ''' returns True even when both folders already existed, so callers' DirectoryCreated flags can
-    ''' be True for a folder this call did not make.
+    ''' returns True even when both folders already existed, so callers check first that the folder
+    ''' is missing before they count it as made.
     ''' </summary>
     Private Function CreateDirectory(ByVal FolderPath As String) As Boolean
         If FolderPath Is Nothing OrElse FolderPath.Trim() = String.Empty Then
@@ -622,6 +625,7 @@ Public Class PublishClient
             Throw New ApplicationException("Document Exists Check Failed.", ex)
         Finally
             If Not IsNothing(PublishClienDL) Then
+                PublishClienDL.Dispose()
                 PublishClienDL = Nothing
             End If
 
@@ -634,9 +638,9 @@ Public Class PublishClient
     End Function
 
     ''' <summary>
-    ''' The folder is deleted before the database rows. If anything later fails, the folder is
-    ''' recreated, but only as an empty folder plus its Compress sibling; its former contents are
-    ''' not restored.
+    ''' The database rows are deleted before the folder, so a delete the database refuses leaves
+    ''' the folder as it was. If anything later fails, the folder is recreated, but only as an
+    ''' empty folder plus its Compress sibling; its former contents are not restored.
     ''' </summary>
     Public Sub DeleteClientPortal(ByVal ClientGUID As Guid, ByVal UserId As String)
         Dim PhysicalFolderDeleted As Boolean
@@ -655,16 +659,15 @@ Public Class PublishClient
             ''Getting the physical path of the Client ID
             psPath = publishClientData.Item(0).Clientareadir.ToString()
 
-            If psPath IsNot Nothing OrElse psPath.Trim() <> String.Empty Then
+            ' The portal code is passed both as the organization code text and as the integer
+            ' code.
+            PublishClienDL.DeleteClientPortal(ClientGUID, pClientId.ToString, pClientId, UserId)
+
+            If psPath IsNot Nothing AndAlso psPath.Trim() <> String.Empty Then
 
                 PhysicalFolderDeleted = DeletePhysicalFolder(psPath)
 
             End If
-
-
-            ' The portal code is passed both as the organization code text and as the integer
-            ' code.
-            PublishClienDL.DeleteClientPortal(ClientGUID, pClientId.ToString, pClientId, UserId)
 
             ContextUtil.SetComplete()
 
