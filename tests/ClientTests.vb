@@ -122,7 +122,7 @@ Public Class ClientTests
         Dim kept As String = AddClient(account, 1, "Kappa", "K1", folder, caseWare:=True)
         RunSql("insert into document (document_guid, client_guid) values (gen_random_uuid(), :'c')", "c", kept)
         File.WriteAllText(Path.Combine(folder, "docs", kept, "letter.txt"), "kept")
-        clients.Delete(gone, False, "tester")
+        Assert.True(clients.Delete(gone, False, "tester"))
         Assert.False(Directory.Exists(Path.Combine(folder, "docs", gone)))
         Assert.False(Directory.Exists(Path.Combine(folder, "unmanaged", "Iota - I1")))
         Assert.False(clients.ClientIDExists("I1", Nothing, account, "tester"))

@@ -655,7 +655,7 @@ Public Class Clients
                 ClientFolderPath = oDocumentEntity.UnmanagedPath.ToString()
             End If
             'Changed For DMS-892
-            ClientDL.Delete(ClientGUID, UserID)
+            Delete = ClientDL.Delete(ClientGUID, UserID)
 
             If ExtendedPath IsNot Nothing AndAlso ExtendedPath.Trim <> String.Empty Then
                 Deleted = DeleteClientLevelFolder(ExtendedPath)

@@ -95,6 +95,7 @@ Imports MELRILIX.Document.Entity.Client
         ' cannot convert that and throws InvalidCastException.
         clientCount = CType(params(2).Value, Integer)
         organizationTemplate = CType(params(3).Value, String)
+        Return True
     End Function
     ''' ----------------------------------------------------------------------------- 
     ''' <summary>
@@ -674,9 +675,13 @@ Imports MELRILIX.Document.Entity.Client
 
         oParams(1) = New SqlParameter("@UserID", SqlDbType.VarChar, 64)
         oParams(1).Value = UserID
-        ' The result and success flag of this insert are not read. Only an exception from this
-        ' call interrupts Add.
-        ExecuteStoredProcXmlPfx(Connection.ConnectionString, "spDOC_DocumentClientInsert", oParams)
+        ' An error result interrupts Add as an exception from this call does, with the result
+        ' text as the message, as for the client insert.
+        Dim bSuccess As Boolean
+        Dim result As String = ExecuteStoredProcXmlPfx(Connection.ConnectionString, "spDOC_DocumentClientInsert", oParams, bSuccess)
+        If Not bSuccess Then
+            Throw New Exception(result)
+        End If
     End Sub
 
     ''' <summary>
@@ -857,8 +862,7 @@ Imports MELRILIX.Document.Entity.Client
     ''' ----------------------------------------------------------------------------- 
     Public Function Delete(ByVal ClientGUID As String, ByVal UserID As String) As Boolean
 
-        DeleteDocumentClient(ClientGUID)
-        Return Nothing
+        Return DeleteDocumentClient(ClientGUID)
     End Function
 
     Public Sub AddClientDirectory(ByVal ClientFolderData As ClientFolderEntity)

@@ -95,6 +95,7 @@ Public Class ManageStorageDALC
         Param(1).Value = NewStoragePath
 
         ExecuteNonQuery(Connection.ConnectionString, "spDOC_NewStoragePathUpdate", Param)
+        Return True
     End Function
 
     Public Sub UpdateCompanyStoragePath(ByVal OrganizationCode As String, ByVal officeID As Integer, ByVal NewStoragePath As String, _
