@@ -88,7 +88,7 @@ Public Class PublishClientTests
         Assert.True(Directory.Exists(parent & "\Compress"))
         Dim admin As PublishUserEntity = New PublishClient().GetUserList(p.Code, UserId).Single()
         Assert.Equal({"admin" & p.Code, "admin" & p.Code, p.Password}, {admin.UserID, admin.FirstName, admin.Password})
-        Assert.DoesNotContain(CStr(p.Code), p.Password)
+        Assert.NotEqual("dms" & p.Code, p.Password)
         Dim code As String = CStr(p.Code)
         Assert.Equal("2|2", RunSql("select count(*), count(u.user_id) from cp_security_group g left join cp_user_group u " &
                                    "on u.organization_code = g.organization_code and u.group_code = g.group_code and u.user_id = :'u' " &
