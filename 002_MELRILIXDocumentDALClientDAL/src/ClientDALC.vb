@@ -51,9 +51,7 @@ Imports MELRILIX.Document.Entity.Client
             oParams(1).Value = CaseWare
             oReader = ExecuteXmlReaderPfx(Connection.ConnectionString, "spDOC_ClientDirectoryTemplateGet", oParams)
             ser = New XmlSerializer(GetType(DirTemplateDetailEntityList))
-            Dim objEntityDTData As DirTemplateDetailEntityList = Nothing
-            objEntityDTData = CType(ser.Deserialize(oReader), DirTemplateDetailEntityList)
-            Return objEntityDTData
+            Return CType(ser.Deserialize(oReader), DirTemplateDetailEntityList)
         Catch ex As Exception
             Throw ex
         Finally
@@ -124,9 +122,7 @@ Imports MELRILIX.Document.Entity.Client
             objstringreader = New System.IO.StringReader(InfoXml)
             oReader = New XmlTextReader(objstringreader)
             ser = New XmlSerializer(GetType(ClientEntity))
-            Dim objEntityData As ClientEntity = Nothing
-            objEntityData = CType(ser.Deserialize(oReader), ClientEntity)
-            Return objEntityData
+            Return CType(ser.Deserialize(oReader), ClientEntity)
         Catch ex As Exception
             Throw ex
         Finally
@@ -166,9 +162,7 @@ Imports MELRILIX.Document.Entity.Client
             oParams(0).Value = clientGUID
             oReader = ExecuteXmlReaderPfx(Connection.ConnectionString, "spDOC_DocumentClientGet", oParams)
             ser = New XmlSerializer(GetType(ClientDocumentEntity))
-            Dim objEntityData As ClientDocumentEntity = Nothing
-            objEntityData = CType(ser.Deserialize(oReader), ClientDocumentEntity)
-            Return objEntityData
+            Return CType(ser.Deserialize(oReader), ClientDocumentEntity)
         Catch ex As Exception
             Throw ex
         Finally
@@ -217,9 +211,7 @@ Imports MELRILIX.Document.Entity.Client
             oParams(2).Value = searchText
             oReader = ExecuteXmlReaderPfx(Connection.ConnectionString, "spDOC_ClientListGet", oParams)
             ser = New XmlSerializer(GetType(ClientDocumentEntityList))
-            Dim objEntityData As ClientDocumentEntityList = Nothing
-            objEntityData = CType(ser.Deserialize(oReader), ClientDocumentEntityList)
-            Return objEntityData
+            Return CType(ser.Deserialize(oReader), ClientDocumentEntityList)
         Catch ex As Exception
             Throw ex
         Finally
@@ -309,9 +301,7 @@ Imports MELRILIX.Document.Entity.Client
             End If
 
             ser = New XmlSerializer(GetType(ClientDocumentEntityList))
-            Dim objEntityData As ClientDocumentEntityList = Nothing
-            objEntityData = CType(ser.Deserialize(oReader), ClientDocumentEntityList)
-            Return objEntityData
+            Return CType(ser.Deserialize(oReader), ClientDocumentEntityList)
         Catch ex As Exception
             Throw ex
         Finally
@@ -352,9 +342,7 @@ Imports MELRILIX.Document.Entity.Client
             oParams(2).Value = clientGroupGuid
             oReader = ExecuteXmlReaderPfx(Connection.ConnectionString, "spDOC_ClientListByClientGroupGet", oParams)
             ser = New XmlSerializer(GetType(ClientDocumentEntityList))
-            Dim objEntityData As ClientDocumentEntityList = Nothing
-            objEntityData = CType(ser.Deserialize(oReader), ClientDocumentEntityList)
-            Return objEntityData
+            Return CType(ser.Deserialize(oReader), ClientDocumentEntityList)
         Catch ex As Exception
             Throw ex
         Finally
@@ -420,9 +408,7 @@ Imports MELRILIX.Document.Entity.Client
             ' Nothing is passed because the procedure takes no parameters.
             oReader = ExecuteXmlReaderPfx(Connection.ConnectionString, "spDOC_zClientEntityListGet", Nothing)
             ser = New XmlSerializer(GetType(ClientTypeEntityList))
-            Dim objEntityTypeData As ClientTypeEntityList = Nothing
-            objEntityTypeData = CType(ser.Deserialize(oReader), ClientTypeEntityList)
-            Return objEntityTypeData
+            Return CType(ser.Deserialize(oReader), ClientTypeEntityList)
         Catch ex As Exception
             Throw ex
         Finally
@@ -440,9 +426,7 @@ Imports MELRILIX.Document.Entity.Client
         Try
             oReader = ExecuteXmlReaderPfx(Connection.ConnectionString, "spDOC_zCountryListGet", Nothing)
             ser = New XmlSerializer(GetType(MELRILIX.Document.Entity.Client.CountryList))
-            Dim objEntityTypeData As MELRILIX.Document.Entity.Client.CountryList = Nothing
-            objEntityTypeData = CType(ser.Deserialize(oReader), MELRILIX.Document.Entity.Client.CountryList)
-            Return objEntityTypeData
+            Return CType(ser.Deserialize(oReader), MELRILIX.Document.Entity.Client.CountryList)
         Catch ex As Exception
             Throw ex
         Finally
@@ -474,9 +458,7 @@ Imports MELRILIX.Document.Entity.Client
             oParams(0).Value = CountryKey
             oReader = ExecuteXmlReaderPfx(Connection.ConnectionString, "spDOC_zStateProvinceListGet", oParams)
             ser = New XmlSerializer(GetType(MELRILIX.Document.Entity.Client.StateList))
-            Dim objStateListData As MELRILIX.Document.Entity.Client.StateList = Nothing
-            objStateListData = CType(ser.Deserialize(oReader), MELRILIX.Document.Entity.Client.StateList)
-            Return objStateListData
+            Return CType(ser.Deserialize(oReader), MELRILIX.Document.Entity.Client.StateList)
         Catch ex As Exception
             Throw ex
         Finally
@@ -502,7 +484,6 @@ Imports MELRILIX.Document.Entity.Client
     ''' -----------------------------------------------------------------------------
     Public Function ClientIDExists(ByVal ClientID As String, ByVal ClientGUIDString As String, ByVal accountID As Integer) As Boolean
         Dim oParams(2) As SqlParameter
-        Dim result As Boolean
         oParams(0) = New SqlParameter("@clientID", SqlDbType.Char, 12)
         oParams(0).Value = ClientID
         oParams(1) = New SqlParameter("@clientGUID", SqlDbType.UniqueIdentifier)
@@ -517,8 +498,7 @@ Imports MELRILIX.Document.Entity.Client
         oParams(2).Value = accountID
         ' If the scalar call yields Nothing, CType gives False. Any other result must be
         ' convertible to Boolean.
-        result = CType(ExecuteScalarData("spDOC_ClientIDExists", CommandType.StoredProcedure, oParams), Boolean)
-        Return result
+        Return CType(ExecuteScalarData("spDOC_ClientIDExists", CommandType.StoredProcedure, oParams), Boolean)
     End Function
 
     ''' -----------------------------------------------------------------------------
@@ -587,9 +567,7 @@ Imports MELRILIX.Document.Entity.Client
         oParams(1) = New SqlParameter("@LoginUserID", SqlDbType.VarChar)
         oParams(1).Value = UserId
 
-        Dim result As String
-        result = ExecuteStoredProcXmlPfx(Connection.ConnectionString, "spcmn_clientInsert", oParams, bSuccess)
-        Return result
+        Return ExecuteStoredProcXmlPfx(Connection.ConnectionString, "spcmn_clientInsert", oParams, bSuccess)
     End Function
 
     ''' <summary>
@@ -917,9 +895,7 @@ Imports MELRILIX.Document.Entity.Client
             oParams(1).Value = taxType
             oReader = ExecuteXmlReaderPfx(Connection.ConnectionString, "spDOC_MELRILIXClientIDlistGet", oParams)
             ser = New XmlSerializer(GetType(MELRILIXClientIDEntityList))
-            Dim objEntityData As MELRILIXClientIDEntityList = Nothing
-            objEntityData = CType(ser.Deserialize(oReader), MELRILIXClientIDEntityList)
-            Return objEntityData
+            Return CType(ser.Deserialize(oReader), MELRILIXClientIDEntityList)
         Catch ex As Exception
             Throw ex
         Finally
@@ -1017,9 +993,7 @@ Imports MELRILIX.Document.Entity.Client
             oParams(4).Value = searchtype
             oReader = ExecuteXmlReaderPfx(Connection.ConnectionString, "spDOC_CLientListGroupGet", oParams)
             ser = New XmlSerializer(GetType(ClientDocumentEntityList))
-            Dim objEntityClientList As ClientDocumentEntityList = Nothing
-            objEntityClientList = CType(ser.Deserialize(oReader), ClientDocumentEntityList)
-            Return objEntityClientList
+            Return CType(ser.Deserialize(oReader), ClientDocumentEntityList)
         Catch ex As Exception
             Throw ex
         Finally

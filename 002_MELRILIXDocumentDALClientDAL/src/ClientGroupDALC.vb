@@ -52,12 +52,7 @@ Public Class ClientGroupDALC
         ClientGroupXML = BuildClientGroupXML(ClientGroupData)
         Params(0) = New SqlParameter("@XmlInput", SqlDbType.Text)
         Params(0).Value = ClientGroupXML
-        Dim newClientGroupGUID As String
-        ' CType throws InvalidCastException if the procedure's result cannot be converted to
-        ' String.
-        newClientGroupGUID = CType(ExecuteStoredProcXml(Connection.ConnectionString, "spDOC_ClientGroupInsert", _
-                                                         Params), String)
-        Return newClientGroupGUID
+        Return ExecuteStoredProcXml(Connection.ConnectionString, "spDOC_ClientGroupInsert", Params)
 
     End Function
 
@@ -320,7 +315,6 @@ Public Class ClientGroupDALC
     Public Overloads Function ClientGroupNameExists(ByVal GroupName As String, ByVal GroupGUID As String, ByVal accountID As Integer) As Boolean
 
         Dim [paramArray](3) As SqlParameter
-        Dim Result As Boolean
         [paramArray](0) = New SqlParameter("@GroupName", SqlDbType.Char)
         [paramArray](0).Value = GroupName
         [paramArray](1) = New SqlParameter("@GroupGUID", SqlDbType.UniqueIdentifier)
@@ -330,7 +324,7 @@ Public Class ClientGroupDALC
         If IsNothing(GroupGUID) Then
             [paramArray](1).Value = CType(Nothing, System.Guid)
         Else
-            [paramArray](1).Value = CType(New System.Guid(GroupGUID), System.Guid)
+            [paramArray](1).Value = New System.Guid(GroupGUID)
 
         End If
 
@@ -344,8 +338,7 @@ Public Class ClientGroupDALC
         ExecuteNonQuery(Connection.ConnectionString, "spDOC_ClientGroupNameExists", [paramArray])
 
         ' CBool throws InvalidCastException if the procedure leaves @Exists unset (DBNull).
-        Result = CBool([paramArray](2).Value)
-        Return Result
+        Return CBool([paramArray](2).Value)
     End Function
 
 End Class

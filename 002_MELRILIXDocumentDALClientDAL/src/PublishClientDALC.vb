@@ -210,7 +210,6 @@ Public Class PublishClientDALC
                                    ByVal OrgnizationCode As String) As Boolean
 
         Dim [ParamArray](1) As SqlParameter
-        Dim Result As Boolean
 
         [ParamArray](0) = New SqlParameter("@clientGUID", SqlDbType.UniqueIdentifier)
         [ParamArray](0).Value = ClientGUID
@@ -220,9 +219,7 @@ Public Class PublishClientDALC
 
         ' ExecuteScalarData takes no connection string, unlike the other calls here. CType turns a
         ' Nothing result (no row) into False, but a DBNull result throws InvalidCastException.
-        Result = CType(ExecuteScalarData("spCP_ClientPortalDocumentExists", CommandType.StoredProcedure, [ParamArray]), Boolean)
-
-        Return Result
+        Return CType(ExecuteScalarData("spCP_ClientPortalDocumentExists", CommandType.StoredProcedure, [ParamArray]), Boolean)
 
     End Function
 
@@ -237,20 +234,20 @@ Public Class PublishClientDALC
                                   ByVal PublishCode As Integer, _
                                   ByVal UserId As String)
 
-        Dim paramClientGroup(2) As SqlParameter
+        Dim [paramArray](2) As SqlParameter
 
-        paramClientGroup(0) = New SqlParameter("@ClientGUID", SqlDbType.UniqueIdentifier)
-        paramClientGroup(0).Value = ClientGUID
+        [paramArray](0) = New SqlParameter("@ClientGUID", SqlDbType.UniqueIdentifier)
+        [paramArray](0).Value = ClientGUID
 
         ' The organization code is capped at 15 characters, as in DocumentExists; a longer value
         ' is truncated when sent.
-        paramClientGroup(1) = New SqlParameter("@OrganizationCode", SqlDbType.VarChar, 15)
-        paramClientGroup(1).Value = OrganizationCode
+        [paramArray](1) = New SqlParameter("@OrganizationCode", SqlDbType.VarChar, 15)
+        [paramArray](1).Value = OrganizationCode
 
-        paramClientGroup(2) = New SqlParameter("@PublishCode", SqlDbType.Int)
-        paramClientGroup(2).Value = PublishCode
+        [paramArray](2) = New SqlParameter("@PublishCode", SqlDbType.Int)
+        [paramArray](2).Value = PublishCode
 
-        ExecuteNonQuery(Connection.ConnectionString, "spCP_ClientPortalDelete", paramClientGroup)
+        ExecuteNonQuery(Connection.ConnectionString, "spCP_ClientPortalDelete", [paramArray])
 
     End Sub
 
