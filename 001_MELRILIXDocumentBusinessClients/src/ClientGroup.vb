@@ -154,14 +154,12 @@ Public Class ClientGroup
         Try
             ' The list is returned only on success. Every failure path throws, so callers never
             ' receive Nothing because of an error.
-            Dim ClientGroups As ClientGroupList = Nothing
             ClientGroupDL = New ClientGroupDALC
 
             'Get ClientGroup list.
-            ClientGroups = ClientGroupDL.GetClientGroupList(OrganizationCode, OfficeId, UserId)
             ' Assigning to the function name sets the return value. The Finally block still runs
             ' before the method returns.
-            GetClientGroupList = ClientGroups
+            GetClientGroupList = ClientGroupDL.GetClientGroupList(OrganizationCode, OfficeId, UserId)
             ContextUtil.SetComplete()
 
         Catch docEx As DocumentException
@@ -194,12 +192,9 @@ Public Class ClientGroup
     ''' <param name="UserId">Logged in User Id.</param>
     ''' <returns>ClientGroupData object.</returns>
     Public Function GetClientGroupList(ByVal AccountId As Integer, ByVal UserId As String) As MELRILIX.Document.Entity.Client.ClientGroupList
-        Dim ClientGroups As MELRILIX.Document.Entity.Client.ClientGroupList
         Try
-            ClientGroups = Nothing
             ClientGroupDL = New ClientGroupDALC
-            ClientGroups = ClientGroupDL.GetClientGroupList(AccountId, UserId)
-            GetClientGroupList = ClientGroups
+            GetClientGroupList = ClientGroupDL.GetClientGroupList(AccountId, UserId)
             ContextUtil.SetComplete()
 
         Catch docEx As DocumentException
@@ -234,12 +229,10 @@ Public Class ClientGroup
     ''' <returns>ClientGroupList object.</returns>
     Public Function GetClientGroupList(ByVal AccountId As Integer, ByVal GroupName As String, ByVal searchtype As SearchTypes, ByVal UserID As String) As ClientGroupList
         Try
-            Dim ClientGroupslist As ClientGroupList = Nothing
             ClientGroupDL = New ClientGroupDALC
 
             'Get ClientGroup list.
-            ClientGroupslist = ClientGroupDL.GetClientGroupList(AccountId, GroupName, searchtype, UserID)
-            GetClientGroupList = ClientGroupslist
+            GetClientGroupList = ClientGroupDL.GetClientGroupList(AccountId, GroupName, searchtype, UserID)
             ContextUtil.SetComplete()
 
         Catch docEx As DocumentException
@@ -274,12 +267,10 @@ Public Class ClientGroup
     ''' <returns>ClientGroupEntity object.</returns>
     Public Function GetClientGroupInfo(ByVal ClientGroupGUID As String, ByVal AccountId As Integer, ByVal UserID As String) As ClientGroupEntity
         Try
-            Dim ClientGroupData As ClientGroupEntity = Nothing
             ClientGroupDL = New ClientGroupDALC
 
             'Get ClientGroupinfo.
-            ClientGroupData = ClientGroupDL.GetClientGroup(ClientGroupGUID, AccountId, UserID)
-            GetClientGroupInfo = ClientGroupData
+            GetClientGroupInfo = ClientGroupDL.GetClientGroup(ClientGroupGUID, AccountId, UserID)
             ContextUtil.SetComplete()
 
         Catch docEx As DocumentException

@@ -152,14 +152,11 @@ Public Class RelatedClient
     ''' <remarks></remarks>
     Public Function GetRelatedClientList(ByVal ClientGUID As String, ByVal UserId As String) As RelatedClientList
         Try
-            Dim RelatedClientList As RelatedClientList = Nothing
-
             RelatedClientDL = New RelatedClientDALC()
-            RelatedClientList = RelatedClientDL.GetRelatedClientList(ClientGUID, UserId)
             ' Assigning to the function name sets the return value, which is whatever the data
             ' layer gave, including Nothing. This read still votes below, and SetComplete also
             ' marks the object done so COM+ can deactivate it on return.
-            GetRelatedClientList = RelatedClientList
+            GetRelatedClientList = RelatedClientDL.GetRelatedClientList(ClientGUID, UserId)
 
             'Commit Transaction
             ContextUtil.SetComplete()
