@@ -92,12 +92,11 @@ Public Class Clients
         Dim MELRILIXClientID As String
         Dim MELRILIXClientIDList As MELRILIXClientIDEntityList
         Dim countTemp As Integer
-        Dim PrintClientId As Boolean
-        Dim bothclientid As Boolean
-        Dim GroupclinetId As Boolean
+        Dim PfxClientId As Boolean
+        Dim BothClientId As Boolean
+        Dim GfxClientId As Boolean
         Dim taxtype As String
-        Dim IsvalidEmailAddress As Boolean = True
-        Dim sysDefClientId As String
+        Dim sysDefTaxTypeCode As String
         Dim sysDefTaxType As String
         Dim objOrgConfig As OrganizationConfiguration
         Dim objOrgconfigEntity As OrganizationConfigurationEntity
@@ -107,7 +106,7 @@ Public Class Clients
         Try
             objOrgConfig = New OrganizationConfiguration()
             objOrgconfiglist = New OrganizationConfigurationList()
-            'Step2. Validate the client detail before the add
+            'Validate the client detail before the add
             If ClientData.commonInfo.Name1 Is Nothing OrElse ClientData.commonInfo.Name1.Trim.Trim("."c) = String.Empty Then
                 ' Name and ID are checked for Nothing or blank before anything trims them,
                 ' because the trims below would fail on Nothing. A value of periods alone
@@ -135,8 +134,7 @@ Public Class Clients
 
             ' An empty email is allowed. Only a non-empty address must pass IsValidEmail.
             If ClientData.commonInfo.PrimaryEmail <> String.Empty Then
-                IsvalidEmailAddress = IsValidEmail(ClientData.commonInfo.PrimaryEmail)
-                If (Not IsvalidEmailAddress) Then
+                If Not IsValidEmail(ClientData.commonInfo.PrimaryEmail) Then
                     Throw New DocumentException("Please enter a valid email address.")
                 End If
             End If
@@ -162,21 +160,21 @@ Public Class Clients
                 If (sysDefTaxType <> String.Empty) Then
                     ' "P" is also used when the setting holds a value that is none of the
                     ' three cases below.
-                    sysDefClientId = "P"
+                    sysDefTaxTypeCode = "P"
                     Select Case sysDefTaxType
                         Case "Pfx Tax"
-                            sysDefClientId = "P"
+                            sysDefTaxTypeCode = "P"
 
                         Case "Gfx Tax"
-                            sysDefClientId = "G"
+                            sysDefTaxTypeCode = "G"
 
                         Case "Pfx and Gfx Tax"
-                            sysDefClientId = "B"
+                            sysDefTaxTypeCode = "B"
                     End Select
                     ' The first entry whose TaxType matches wins. Later entries of the same
                     ' type are not marked as default.
                     For i = 0 To ClientDocumentData.MELRILIXClientIDList.Count - 1
-                        If ClientDocumentData.MELRILIXClientIDList(i).TaxType = sysDefClientId Then
+                        If ClientDocumentData.MELRILIXClientIDList(i).TaxType = sysDefTaxTypeCode Then
                             ClientDocumentData.MELRILIXClientID = ClientDocumentData.MELRILIXClientIDList(i).MELRILIXClientID
                             ClientDocumentData.MELRILIXClientIDList(i).DefaultMELRILIXClientID = True
                             Exit For
@@ -211,18 +209,18 @@ Public Class Clients
                             End If
                             If MELRILIXClientID IsNot Nothing Or MELRILIXClientID <> String.Empty Then
                                 If Trim(ClientDocumentData.MELRILIXClientIDList(Count).MELRILIXClientID) = MELRILIXClientID And Trim(ClientDocumentData.MELRILIXClientIDList(Count).TaxType) = "P" Then
-                                    PrintClientId = True
+                                    PfxClientId = True
                                 End If
                                 If Trim(ClientDocumentData.MELRILIXClientIDList(Count).MELRILIXClientID) = MELRILIXClientID And Trim(ClientDocumentData.MELRILIXClientIDList(Count).TaxType) = "B" Then
-                                    bothclientid = True
+                                    BothClientId = True
                                 End If
 
                                 If Trim(ClientDocumentData.MELRILIXClientIDList(Count).MELRILIXClientID) = MELRILIXClientID And Trim(ClientDocumentData.MELRILIXClientIDList(Count).TaxType) = "G" Then
-                                    GroupclinetId = True
+                                    GfxClientId = True
                                 End If
                                 ' And binds tighter than Or, so this is (P and B) or (G and
                                 ' B). B cannot share an ID with P or with G.
-                                If PrintClientId And bothclientid Or GroupclinetId And bothclientid Then
+                                If PfxClientId And BothClientId Or GfxClientId And BothClientId Then
                                     Throw New DocumentException("Tax Client ID Already Exists.")
                                 End If
                             End If
@@ -231,9 +229,9 @@ Public Class Clients
                     ' Reset for each entry i, otherwise matches from earlier entries would
                     ' carry over and raise false duplicates.
                     countTemp = 0
-                    PrintClientId = False
-                    bothclientid = False
-                    GroupclinetId = False
+                    PfxClientId = False
+                    BothClientId = False
+                    GfxClientId = False
                 Next i
             End If
 
@@ -253,7 +251,7 @@ Public Class Clients
             ' their Finally blocks set ClientDL to Nothing.
             ClientDL = New ClientDALC()
 
-            'Step3. Perform the add
+            'Perform the add
             clientAddReturnValue = ClientDL.Add(ClientData, ClientDocumentData, UserID, CaseWare)
 
             'Create Directory With Client Name And Client ID Concatenated
@@ -405,7 +403,6 @@ Public Class Clients
         Dim FolderAdmin As Admin.FolderAdmin
         Dim CasewareFolderList As String = String.Empty
         Try
-            DirTempDetailList = New DirTemplateDetailEntityList
             FolderAdmin = New Admin.FolderAdmin()
             DirTempDetailList = FolderAdmin.GetDirectoryTemplateDetail(DirTempCode, UserID)
             For i = 0 To DirTempDetailList.Count - 1
@@ -483,14 +480,14 @@ Public Class Clients
     ''' special characters or email.
     ''' </summary>
     Public Sub Update(ByVal ClientData As ClientEntity, ByVal ClientDocumentData As ClientDocumentEntity, ByVal UserID As String)
-        Dim ClientId As String
+        Dim MELRILIXClientID As String
         Dim i As Integer
         Dim Count As Integer
         Dim MELRILIXClientIDList As MELRILIXClientIDEntityList
         Dim countTemp As Integer
-        Dim bothclientid As Boolean
-        Dim PrintClientId As Boolean
-        Dim GroupclinetId As Boolean
+        Dim BothClientId As Boolean
+        Dim PfxClientId As Boolean
+        Dim GfxClientId As Boolean
         Dim taxtype As String
         Try
             If ClientData.commonInfo.id.NewId.Trim.EndsWith(".") Then
@@ -509,36 +506,36 @@ Public Class Clients
             If Not ClientDocumentData.MELRILIXClientIDList Is Nothing _
                 AndAlso ClientDocumentData.MELRILIXClientIDList.Count > 0 Then
                 For i = 0 To ClientDocumentData.MELRILIXClientIDList.Count - 1
-                    ClientId = ClientDocumentData.MELRILIXClientIDList(i).MELRILIXClientID
+                    MELRILIXClientID = ClientDocumentData.MELRILIXClientIDList(i).MELRILIXClientID
                     taxtype = ClientDocumentData.MELRILIXClientIDList(i).TaxType
                     For Count = 0 To ClientDocumentData.MELRILIXClientIDList.Count - 1
                         If ClientDocumentData.MELRILIXClientIDList(Count).RowState = RowState.Insert Then
-                            If Trim(ClientDocumentData.MELRILIXClientIDList(Count).MELRILIXClientID) = ClientId And Trim(ClientDocumentData.MELRILIXClientIDList(Count).TaxType) = taxtype Then
+                            If Trim(ClientDocumentData.MELRILIXClientIDList(Count).MELRILIXClientID) = MELRILIXClientID And Trim(ClientDocumentData.MELRILIXClientIDList(Count).TaxType) = taxtype Then
                                 countTemp = countTemp + 1
                                 If countTemp >= 2 Then
                                     Throw New DocumentException("Tax Client ID Already Exists.")
                                 End If
                             End If
-                            If ClientId IsNot Nothing Or ClientId <> String.Empty Then
-                                If Trim(ClientDocumentData.MELRILIXClientIDList(Count).MELRILIXClientID) = ClientId And Trim(ClientDocumentData.MELRILIXClientIDList(Count).TaxType) = "P" Then
-                                    PrintClientId = True
+                            If MELRILIXClientID IsNot Nothing Or MELRILIXClientID <> String.Empty Then
+                                If Trim(ClientDocumentData.MELRILIXClientIDList(Count).MELRILIXClientID) = MELRILIXClientID And Trim(ClientDocumentData.MELRILIXClientIDList(Count).TaxType) = "P" Then
+                                    PfxClientId = True
                                 End If
-                                If Trim(ClientDocumentData.MELRILIXClientIDList(Count).MELRILIXClientID) = ClientId And Trim(ClientDocumentData.MELRILIXClientIDList(Count).TaxType) = "B" Then
-                                    bothclientid = True
+                                If Trim(ClientDocumentData.MELRILIXClientIDList(Count).MELRILIXClientID) = MELRILIXClientID And Trim(ClientDocumentData.MELRILIXClientIDList(Count).TaxType) = "B" Then
+                                    BothClientId = True
                                 End If
-                                If Trim(ClientDocumentData.MELRILIXClientIDList(Count).MELRILIXClientID) = ClientId And Trim(ClientDocumentData.MELRILIXClientIDList(Count).TaxType) = "G" Then
-                                    GroupclinetId = True
+                                If Trim(ClientDocumentData.MELRILIXClientIDList(Count).MELRILIXClientID) = MELRILIXClientID And Trim(ClientDocumentData.MELRILIXClientIDList(Count).TaxType) = "G" Then
+                                    GfxClientId = True
                                 End If
-                                If PrintClientId And bothclientid Or GroupclinetId And bothclientid Then
+                                If PfxClientId And BothClientId Or GfxClientId And BothClientId Then
                                     Throw New DocumentException("Tax Client ID Already Exists.")
                                 End If
                             End If
                         End If
                     Next Count
                     countTemp = 0
-                    PrintClientId = False
-                    bothclientid = False
-                    GroupclinetId = False
+                    PfxClientId = False
+                    BothClientId = False
+                    GfxClientId = False
                 Next i
             End If
 
@@ -590,9 +587,9 @@ Public Class Clients
     ''' </summary>
     Private Sub UpdateExtendedPath(ByVal Extendedpath As String, ByVal OldClientID As String, ByVal OldClientName As String)
         Try
-            Dim length As Integer
+            Dim lastSlashIndex As Integer
             Dim OldExtendedPath As String
-            Dim NewExtendedPath As String
+            Dim ParentPath As String
             If Not (OldClientName Is Nothing) Then
                 If Not (OldClientName = "") Then
                     If Not OldClientID Is Nothing _
@@ -600,9 +597,9 @@ Public Class Clients
 
                         'Start is Modified For DMS-892
 
-                        length = Extendedpath.ToString().LastIndexOf("\")
-                        NewExtendedPath = Extendedpath.Substring(0, length)
-                        OldExtendedPath = NewExtendedPath + "\" + (OldClientName + " - " + OldClientID)
+                        lastSlashIndex = Extendedpath.LastIndexOf("\")
+                        ParentPath = Extendedpath.Substring(0, lastSlashIndex)
+                        OldExtendedPath = ParentPath + "\" + (OldClientName + " - " + OldClientID)
                         If System.IO.Directory.Exists(OldExtendedPath) And Not System.IO.Directory.Exists(Extendedpath) Then
                             System.IO.Directory.Move(OldExtendedPath, Extendedpath)
                         End If
@@ -643,7 +640,7 @@ Public Class Clients
         Dim ClientFolderPath As String = String.Empty
 
         Dim oDocumentEntity As MELRILIX.Document.Entity.Client.ClientDocumentEntity
-        'Step1. Get the paths before they are deleted so the folders can be recreated if the delete fails
+        'Get the paths before they are deleted so the folders can be recreated if the delete fails
         Try
             ClientDL = New ClientDALC
             ' The paths are read before the delete, because after the row is removed they
@@ -788,12 +785,10 @@ Public Class Clients
     End Function
 
     Public Function GetClientList(ByVal OrganizationCode As String, ByVal OfficeId As Integer, ByVal ClientName As String, ByVal Searchtype As SearchTypes, ByVal UserId As String) As ClientDocumentEntityList
-        Dim DocumentlistData As ClientDocumentEntityList
         Try
             GetClientList = Nothing
             ClientDL = New ClientDALC
-            DocumentlistData = ClientDL.GetClientList(OrganizationCode, OfficeId, ClientName, Searchtype, UserId)
-            GetClientList = DocumentlistData
+            GetClientList = ClientDL.GetClientList(OrganizationCode, OfficeId, ClientName, Searchtype, UserId)
             ContextUtil.SetComplete()
         Catch objEx As DocumentException
             ContextUtil.SetAbort()
@@ -819,12 +814,10 @@ Public Class Clients
     ''' ExcludeClients is passed to the data layer unchanged. When omitted it is Nothing.
     ''' </summary>
     Public Function GetClientList(ByVal OrganizationCode As String, ByVal OfficeId As Integer, ByVal ClientData As ClientDocumentEntity, ByVal Searchtype As SearchTypes, ByVal UserId As String, Optional ByVal ExcludeClients As String = Nothing) As ClientDocumentEntityList
-        Dim DocumentlistData As ClientDocumentEntityList
         Try
             GetClientList = Nothing
             ClientDL = New ClientDALC
-            DocumentlistData = ClientDL.GetClientList(OrganizationCode, OfficeId, ClientData, Searchtype, UserId, ExcludeClients)
-            GetClientList = DocumentlistData
+            GetClientList = ClientDL.GetClientList(OrganizationCode, OfficeId, ClientData, Searchtype, UserId, ExcludeClients)
             ContextUtil.SetComplete()
         Catch objEx As DocumentException
             ContextUtil.SetAbort()
@@ -847,12 +840,10 @@ Public Class Clients
     End Function
 
     Public Function GetClientList(ByVal OrganizationCode As String, ByVal OfficeId As Integer, ByVal ClientGroupGuidString As String, ByVal UserId As String) As ClientDocumentEntityList
-        Dim DocumentlistData As ClientDocumentEntityList
         Try
             GetClientList = Nothing
             ClientDL = New ClientDALC
-            DocumentlistData = ClientDL.GetClientList(OrganizationCode, OfficeId, ClientGroupGuidString, UserId)
-            GetClientList = DocumentlistData
+            GetClientList = ClientDL.GetClientList(OrganizationCode, OfficeId, ClientGroupGuidString, UserId)
             ContextUtil.SetComplete()
         Catch objEx As DocumentException
             ContextUtil.SetAbort()
@@ -875,12 +866,10 @@ Public Class Clients
     End Function
 
     Public Function GetClientInfo(ByVal ClientGUID As String, ByVal UserID As String) As ClientEntity
-        Dim ClientInfo As ClientEntity
         Try
             GetClientInfo = Nothing
             ClientDL = New ClientDALC
-            ClientInfo = ClientDL.GetClientInfo(ClientGUID, UserID)
-            GetClientInfo = ClientInfo
+            GetClientInfo = ClientDL.GetClientInfo(ClientGUID, UserID)
             ContextUtil.SetComplete()
         Catch objEx As DocumentException
             ContextUtil.SetAbort()
@@ -903,12 +892,10 @@ Public Class Clients
     End Function
 
     Public Function GetClientDocumentInfo(ByVal ClientGUID As String, ByVal UserID As String) As ClientDocumentEntity
-        Dim DocumentlistData As ClientDocumentEntity
         Try
             GetClientDocumentInfo = Nothing
             ClientDL = New ClientDALC
-            DocumentlistData = ClientDL.GetDocumentClient(ClientGUID, UserID)
-            GetClientDocumentInfo = DocumentlistData
+            GetClientDocumentInfo = ClientDL.GetDocumentClient(ClientGUID, UserID)
             ContextUtil.SetComplete()
         Catch objEx As DocumentException
             ContextUtil.SetAbort()
@@ -1043,13 +1030,10 @@ Public Class Clients
 
     Public Function GetClientDirectoryTemplate(ByVal ClientGUID As String, ByVal CaseWare As Integer) As DirTemplateDetailEntityList
         Dim ClientDAC As ClientDALC = Nothing
-        Dim ClientDirTempDetailList As DirTemplateDetailEntityList
         Try
             GetClientDirectoryTemplate = Nothing
-            ClientDirTempDetailList = Nothing
             ClientDAC = New ClientDALC()
-            ClientDirTempDetailList = ClientDAC.GetClientDirectoryTemplate(ClientGUID, CaseWare)
-            GetClientDirectoryTemplate = ClientDirTempDetailList
+            GetClientDirectoryTemplate = ClientDAC.GetClientDirectoryTemplate(ClientGUID, CaseWare)
             ContextUtil.SetComplete()
         Catch objEx As DocumentException
             ContextUtil.SetAbort()
@@ -1076,21 +1060,18 @@ Public Class Clients
     ''' which the error message does not list. The check is on the value as passed in; callers
     ''' trim periods before calling.
     ''' </summary>
-    Private Sub checkSpecialCharacter(ByVal scclientData As String, ByVal msg As String)
-        Dim invalidChar() As Char = {Convert.ToChar(92), Convert.ToChar(58), Convert.ToChar(42), Convert.ToChar(63), Convert.ToChar(34), Convert.ToChar(60), Convert.ToChar(62), Convert.ToChar(124), Convert.ToChar(47)}
-        Dim output As Integer = scclientData.IndexOfAny(invalidChar)
-        If output <> -1 Then
+    Private Sub checkSpecialCharacter(ByVal value As String, ByVal msg As String)
+        Dim invalidChar() As Char = {"\"c, ":"c, "*"c, "?"c, """"c, "<"c, ">"c, "|"c, "/"c}
+        If value.IndexOfAny(invalidChar) <> -1 Then
             Throw New DocumentException("Invalid " + msg + " / \: * ? < > | ")
         End If
     End Sub
 
     Public Function GetMELRILIXClientIDList(ByVal clientGUID As String, ByVal taxType As String, ByVal userID As String) As MELRILIXClientIDEntityList
-        Dim MELRILIXClientIDList As MELRILIXClientIDEntityList
         Try
             GetMELRILIXClientIDList = Nothing
             ClientDL = New ClientDALC
-            MELRILIXClientIDList = ClientDL.GetMELRILIXClientIDList(clientGUID, taxType, userID)
-            GetMELRILIXClientIDList = MELRILIXClientIDList
+            GetMELRILIXClientIDList = ClientDL.GetMELRILIXClientIDList(clientGUID, taxType, userID)
             ContextUtil.SetComplete()
         Catch objEx As DocumentException
             ContextUtil.SetAbort()
