@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.EnterpriseServices
 
-Imports MELRILIX.Document.Business.UserSecurity
 Imports MELRILIX.Document.Logging
 Imports MELRILIX.Document.Business
 Imports MELRILIX.Document.Business.Admin
@@ -89,12 +88,8 @@ Public Class ManageStorage
         ' SetAbort.
         isNotPermissionDenied = True
 
-        Dim diskSpaceUsed As Double
-
         Dim availableDiskSpace As Double
-        Dim serialNo As Integer
-        Dim oldStorgePath As String = String.Empty
-        Dim oldClientStorgePath As String
+        Dim oldStoragePath As String = String.Empty
         Dim clientEntity As ClientDocumentEntity
         Dim isCreated As Boolean = False
 
@@ -105,8 +100,7 @@ Public Class ManageStorage
         Dim accountID As Integer
         Dim globalSerialNo As Integer
         Dim officeID As Integer
-        Dim isMoved As Boolean
-        Dim storageDiskSpaceAvailable As Boolean
+        Dim isFileMoved As Boolean
 
         Try
 
@@ -115,7 +109,7 @@ Public Class ManageStorage
             clientBL = New Clients
             clientEntity = clientBL.GetClientDocumentInfo(clientGUID.ToString(), userID)
             If Not clientEntity Is Nothing Then
-                oldStorgePath = clientEntity.DocumentPath.ToString().Trim()
+                oldStoragePath = clientEntity.DocumentPath.Trim()
                 accountID = clientEntity.AccountID()
                 clientName = clientEntity.Name1()
                 officeID = clientEntity.OfficeID
@@ -144,29 +138,23 @@ Public Class ManageStorage
 
             ' The client folder at the target is always newStoragePath\clientGUID. If the
             ' stored path already equals it, the client counts as moved and nothing is copied.
-            If oldStorgePath <> newStoragePath & "\" & clientGUID Then
-                storageDiskSpaceAvailable = Me.MoveDocumentFile(clientGUID, newStoragePath, "Client", oldStorgePath, totalUsedDSpace, globalSerialNo, accountID, officeID, userID)
-                If storageDiskSpaceAvailable Then
+            If oldStoragePath <> newStoragePath & "\" & clientGUID Then
+                isFileMoved = Me.MoveDocumentFile(clientGUID, newStoragePath, "Client", oldStoragePath, totalUsedDSpace, globalSerialNo, accountID, officeID, userID)
+                If isFileMoved Then
                     ' Earlier failure rows for this client are cleared only after the copy
                     ' succeeded.
                     Me.DeleteLogDetails(New Guid(clientGUID))
-                    Me.UpdateNewStoragePath(clientGUID, newStoragePath, oldStorgePath, userID)
+                    Me.UpdateNewStoragePath(clientGUID, newStoragePath, oldStoragePath, userID)
                     ' A failing index move is swallowed. The files and the stored path have
                     ' already changed, and the caller only sees message = "Not Created".
                     Try
-                        Dim indexPath As Integer
-                        indexPath = oldStorgePath.ToString.LastIndexOf("\")
-                        If indexPath > 0 Then
-                            oldClientStorgePath = oldStorgePath.Substring(0, indexPath)
-                        End If
-
-                        Me.MoveIndex(accountID, newStoragePath, oldStorgePath)
+                        Me.MoveIndex(accountID, newStoragePath, oldStoragePath)
                         isCreated = True
                     Catch ex As Exception
 
                     End Try
                 End If
-            ElseIf oldStorgePath = newStoragePath & "\" & clientGUID Then
+            ElseIf oldStoragePath = newStoragePath & "\" & clientGUID Then
                 isCreated = True
             End If
 
@@ -186,7 +174,7 @@ Public Class ManageStorage
             End If
             ' Removes whatever was copied to the client's target folder before the error, unless
             ' that folder is the one the client is stored in.
-            If oldStorgePath <> newStoragePath & "\" & clientGUID AndAlso Directory.Exists(System.IO.Path.Combine(newStoragePath, clientGUID)) Then
+            If oldStoragePath <> newStoragePath & "\" & clientGUID AndAlso Directory.Exists(System.IO.Path.Combine(newStoragePath, clientGUID)) Then
                 Me.deleteClientMovedFiles(System.IO.Path.Combine(newStoragePath, clientGUID))
             End If
             dmsLog = New DMSLogger(GetType(ManageStorage))
@@ -200,7 +188,7 @@ Public Class ManageStorage
             If isNotPermissionDenied Then
                 ContextUtil.SetAbort()
             End If
-            If oldStorgePath <> newStoragePath & "\" & clientGUID AndAlso Directory.Exists(System.IO.Path.Combine(newStoragePath, clientGUID)) Then
+            If oldStoragePath <> newStoragePath & "\" & clientGUID AndAlso Directory.Exists(System.IO.Path.Combine(newStoragePath, clientGUID)) Then
                 Me.deleteClientMovedFiles(System.IO.Path.Combine(newStoragePath, clientGUID))
             End If
             dmsLog = New DMSLogger(GetType(ManageStorage))
@@ -222,16 +210,13 @@ Public Class ManageStorage
     Public Sub MoveCompany(ByVal organizationCode As String, ByVal officeID As Integer, ByVal newStoragePath As String, ByRef message As String, ByVal userID As String)
 
         Dim accountID As Integer
-        Dim intpos As Integer
         Dim clientIndex As Integer
         Dim clientGUID As String
         Dim totalUsedDSpace As Double
-        Dim accountNo As Integer
         Dim iscompanyCreated As Boolean = False
         Dim isFileMoved As Boolean
         Dim storageEntity As GlobalStorageEntity
         Dim storageEntityList As GlobalStorageList
-        Dim serialNo As Integer
 
         Dim isCreate As Boolean = True
         Dim oldCompanyPath As String = String.Empty
@@ -240,13 +225,10 @@ Public Class ManageStorage
         Dim isError As Boolean = True
         Dim globalSerialNo As Integer
         Dim clientPath As String
-        Dim storageEntityList1 As GlobalStorageList
         Dim availableDiskSpace As Double
         Dim companyStorageEntity As CompanyStorageEntity
-        Dim versionNo As Integer
-        Dim storageArealist As StorageAreaList
+        Dim storageAreaList As StorageAreaList
         Dim storageArea As MELRILIX.Document.Business.Organization.StorageArea
-        Dim storageAreaEntity As StorageAreaEntity
 
         Try
             verInfo = New VersionInfo()
@@ -257,21 +239,20 @@ Public Class ManageStorage
             clientEntityList = New ClientDocumentEntityList()
             clientBL = New Clients()
             storageArea = New MELRILIX.Document.Business.Organization.StorageArea()
-            storageAreaEntity = New StorageAreaEntity()
             ' organizationCode must look like "<accountID>-<suffix>". The part before the last
             ' "-" is converted to Integer, for example "1234-01" gives 1234. Without a "-"
             ' Substring throws and the move fails.
-            Dim offset As Integer = organizationCode.ToString.LastIndexOf("-")
+            Dim offset As Integer = organizationCode.LastIndexOf("-")
             accountID = organizationCode.Substring(0, offset)
-            storageArealist = storageArea.GetStorageAreaList(officeID, organizationCode, userID)
-            If Not storageAreaLIst Is Nothing Then
-                If storageAreaLIst.Count > 0 Then
-                    For intCtr As Integer = 0 To storageAreaLIst.Count - 1
+            storageAreaList = storageArea.GetStorageAreaList(officeID, organizationCode, userID)
+            If Not storageAreaList Is Nothing Then
+                If storageAreaList.Count > 0 Then
+                    For intCtr As Integer = 0 To storageAreaList.Count - 1
                         ' The first storage area of type "1" supplies the current company
                         ' path, which is the old path for the index move. If none matches, it
                         ' stays empty.
-                        If (storageAreaLIst(intCtr).StorageType = "1") Then
-                            oldCompanyPath = storageAreaLIst(intCtr).StorageAreaPath.ToString
+                        If (storageAreaList(intCtr).StorageType = "1") Then
+                            oldCompanyPath = storageAreaList(intCtr).StorageAreaPath.ToString
                             Exit For
                         End If
                     Next
@@ -320,7 +301,7 @@ Public Class ManageStorage
 
                 For clientIndex = 0 To clientEntityList.Count - 1
                     clientGUID = clientEntityList(clientIndex).ClientGUID()
-                    clientPath = clientEntityList(clientIndex).DocumentPath.ToString.Trim
+                    clientPath = clientEntityList(clientIndex).DocumentPath.Trim
                     ' Each client's own DiskCost, in bytes, is scaled to MB as in
                     ' GetClientUsedDiskSpace and replaces the company total as the amount booked
                     ' for that client, for example 1,572,864 gives 1.50.
@@ -356,9 +337,7 @@ Public Class ManageStorage
                 ' globalSerialNo must name an entry of storageEntityList; its StorageName is
                 ' stored with the new company path.
                 storageEntity = storageEntityList.FindEntityBySerialNo(globalSerialNo)
-                Dim updatestoragePath As String
-                updatestoragePath = storageEntity.StorageName
-                Me.UpdateCompanyStoragePath(organizationCode, officeID, newStoragePath, globalSerialNo, updatestoragePath, userID)
+                Me.UpdateCompanyStoragePath(organizationCode, officeID, newStoragePath, globalSerialNo, storageEntity.StorageName, userID)
                 ' As in MoveClient, a failing index move is swallowed and only leaves
                 ' isDbUpdate False.
                 Try
@@ -422,7 +401,7 @@ Public Class ManageStorage
     ''' stay in place. conType "Client" makes the first copy failure throw. "Company" logs the
     ''' failure and returns False, so the caller can go on with the next client.
     ''' </summary>
-    Private Function MoveDocumentFile(ByVal clientGUID As String, ByVal newStoragePath As String, ByVal conType As String, ByVal oldStorgePath As String, ByVal usedDiskSpace As Double, ByRef newPathSlNo As Integer, ByVal accountID As Integer, ByVal officeID As Integer, ByVal userID As String) As Boolean
+    Private Function MoveDocumentFile(ByVal clientGUID As String, ByVal newStoragePath As String, ByVal conType As String, ByVal oldStoragePath As String, ByVal usedDiskSpace As Double, ByRef newPathSlNo As Integer, ByVal accountID As Integer, ByVal officeID As Integer, ByVal userID As String) As Boolean
         Dim fileIndex As Integer
         Dim docSrvBl As DocumentServices
         Dim documentGUID As String
@@ -433,8 +412,8 @@ Public Class ManageStorage
         Dim isFilesVerCopied As Boolean = True
         Dim isFilesCollabCopied As Boolean = True
         Dim filesPath As String
-        Dim newServerPath As String
-        Dim newFolderName As String
+        Dim oldParentPath As String
+        Dim newParentPath As String
         Try
 
             If newStoragePath Is Nothing OrElse newStoragePath = String.Empty Then
@@ -470,15 +449,15 @@ Public Class ManageStorage
             Else
                 isFilesVerCopied = True
             End If
-            ' oldStorgePath needs at least one backslash; without one LastIndexOf gives -1 and
-            ' Substring throws. newServerPath is the parent of the old client folder, for
+            ' oldStoragePath needs at least one backslash; without one LastIndexOf gives -1 and
+            ' Substring throws. oldParentPath is the parent of the old client folder, for
             ' example "D:\Data\Docs\1234\{guid}" gives "D:\Data\Docs\1234".
-            serverPathIndex = oldStorgePath.ToString.LastIndexOf("\")
-            newServerPath = oldStorgePath.Substring(0, serverPathIndex)
+            serverPathIndex = oldStoragePath.LastIndexOf("\")
+            oldParentPath = oldStoragePath.Substring(0, serverPathIndex)
             ' newStoragePath already ends with the client GUID here, so this gives back the
             ' target folder that was passed in, for example "E:\Store\Docs\1234".
-            folderNameIndex = newStoragePath.ToString.LastIndexOf("\")
-            newFolderName = newStoragePath.Substring(0, folderNameIndex)
+            folderNameIndex = newStoragePath.LastIndexOf("\")
+            newParentPath = newStoragePath.Substring(0, folderNameIndex)
 
             isFilesCollabCopied = MoveCollaborationDocument(clientGUID, newStoragePath, conType, userID)
 
@@ -495,7 +474,7 @@ Public Class ManageStorage
                 ' two more segments from each path, so "E:\Store\Docs\1234" and
                 ' "D:\Data\Docs\1234" are matched as "E:\Store" and "D:\Data". The serial
                 ' number goes back to the caller through the ByRef newPathSlNo.
-                newPathSlNo = UpdateGlobalStorage(newFolderName, newServerPath, usedDiskSpace, accountID, officeID, userID)
+                newPathSlNo = UpdateGlobalStorage(newParentPath, oldParentPath, usedDiskSpace, accountID, officeID, userID)
             End If
 
             If (Not isFilesCopied OrElse Not isFilesCollabCopied) Then
@@ -664,7 +643,7 @@ Public Class ManageStorage
     Private Sub UpdateNewStoragePath(ByVal clientGUID As String, ByVal newStoragePath As String, ByVal oldStoragePath As String, ByVal userID As String)
         Try
             managedStorageDL = New MELRILIX.Document.DAL.ClientDAL.ManageStorageDALC
-            managedStorageDL.UpdateNewStoraePath(New Guid(clientGUID), newStoragePath, userID)
+            managedStorageDL.UpdateNewStoragePath(New Guid(clientGUID), newStoragePath, userID)
 
         Catch docEx As DocumentException
             If Directory.Exists(System.IO.Path.Combine(newStoragePath, clientGUID)) Then
@@ -709,17 +688,16 @@ Public Class ManageStorage
     ''' Loads all companies of the account and office with an empty userID and picks the one
     ''' matching organizationCode and officeID. An empty list raises "No companies found.".
     ''' </summary>
-    Private Function GetCompanyDiskSpaceUsed(ByVal accountaID As Integer, ByVal officeID As Integer, ByVal organizationCode As String) As CompanyStorageEntity
+    Private Function GetCompanyDiskSpaceUsed(ByVal accountID As Integer, ByVal officeID As Integer, ByVal organizationCode As String) As CompanyStorageEntity
         Try
             Dim companyEntity As New CompanyStorageEntity
             Dim companyEntityList As New CompanyStorageList
             managedStorageDL = New MELRILIX.Document.DAL.ClientDAL.ManageStorageDALC
-            companyEntityList = managedStorageDL.GetCompanyStorageList(accountaID, officeID, "")
+            companyEntityList = managedStorageDL.GetCompanyStorageList(accountID, officeID, "")
 
             If Not companyEntityList Is Nothing AndAlso companyEntityList.Count > 0 Then
                 companyEntity = companyEntityList.FindEntityByCompanyCodeandOfficeID(organizationCode, officeID)
             Else
-                companyEntityList = New CompanyStorageList
                 Throw New ApplicationException("No companies found.")
             End If
 
@@ -781,20 +759,18 @@ Public Class ManageStorage
 
         Try
             If Not globalStorageList Is Nothing AndAlso globalStorageList.Count > 0 Then
-                Dim strgEntity As GlobalStorageEntity
                 Dim folderNameIndex As Integer
                 Dim serverPathIndex As Integer
                 Dim newFolderName As String
                 Dim newServerPath As String
 
 
-                folderNameIndex = newStoragePath.ToString.LastIndexOf("\")
+                folderNameIndex = newStoragePath.LastIndexOf("\")
                 newFolderName = newStoragePath.Substring(0, folderNameIndex)
-                serverPathIndex = newFolderName.ToString.LastIndexOf("\")
+                serverPathIndex = newFolderName.LastIndexOf("\")
                 newServerPath = newFolderName.Substring(0, serverPathIndex)
 
-                strgEntity = globalStorageList.FindEntityByStorageAreaPath(newServerPath)
-                Return strgEntity
+                Return globalStorageList.FindEntityByStorageAreaPath(newServerPath)
             Else
                 Return Nothing
             End If
@@ -1056,11 +1032,10 @@ Public Class ManageStorage
     Private Function GetStoragePath(ByVal updatestoragePath As String) As String
         Dim newServerPath As String
         Try
-            Dim serverPathIndex As Integer = updatestoragePath.ToString.LastIndexOf("\")
+            Dim serverPathIndex As Integer = updatestoragePath.LastIndexOf("\")
             newServerPath = updatestoragePath.Substring(0, serverPathIndex)
-            Dim folderNameIndex As Integer = newServerPath.ToString.LastIndexOf("\")
-            Dim newFolderName As String = newServerPath.Substring(0, folderNameIndex)
-            GetStoragePath = newFolderName
+            Dim folderNameIndex As Integer = newServerPath.LastIndexOf("\")
+            GetStoragePath = newServerPath.Substring(0, folderNameIndex)
         Catch dex As DocumentException
             dmsLog = New DMSLogger(GetType(ManageStorage))
             dmsLog.LogError(dex.Message, dex)
@@ -1083,14 +1058,12 @@ Public Class ManageStorage
     Private Function MoveCollaborationDocument(ByVal clientGUID As String, ByVal newStoragePath As String, ByVal conType As String, ByVal userID As String) As Boolean
         Dim counter As Integer
         Dim newPath As String
-        Dim oldPath As String
         Dim documentGUID As String
         Dim documentVersion As Integer
         Dim isCopied As Boolean = True
         Dim checkedInEntityList As PortalCheckInDocumentEntityList
         Dim portalService As PortalServices
         Dim portalCheckInFilePath As String
-        Dim portalCheckInFileName As String
         Try
             portalService = New PortalServices
             checkedInEntityList = portalService.GetPublishApprovalDocumentList(clientGUID, userID)

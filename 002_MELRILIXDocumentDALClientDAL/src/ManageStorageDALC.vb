@@ -82,7 +82,7 @@ Public Class ManageStorageDALC
 
     End Sub
 
-    Public Function UpdateNewStoraePath(ByVal ClientGUID As System.Guid, ByVal NewStoragePath As String, ByVal UserID As String) As Boolean
+    Public Function UpdateNewStoragePath(ByVal ClientGUID As System.Guid, ByVal NewStoragePath As String, ByVal UserID As String) As Boolean
         ' Create parameter array
 
         Dim Param(1) As SqlParameter
