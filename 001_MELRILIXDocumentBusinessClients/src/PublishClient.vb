@@ -21,7 +21,7 @@ Serializable()> _
 Public Class PublishClient
     Inherits ServicedComponent
 
-    Private PublishClienDL As PublishClientDALC
+    Private PublishClientDL As PublishClientDALC
     Private DMSLog As DMSLogger
 
 
@@ -41,7 +41,6 @@ Public Class PublishClient
         Dim DocMetaAdmin As MELRILIX.ClientPortal.Business.Admin.DocMetadataAdmin
         Dim SetupAdm As MELRILIX.ClientPortal.Business.Admin.SetupAdmin
         Dim PortOrgCode As Integer
-        Dim pclient As Clients
 
         Dim clientGUID As String = String.Empty
         Dim clientID As String = String.Empty
@@ -61,35 +60,21 @@ Public Class PublishClient
         Dim GroupListData As MELRILIX.ClientPortal.Entity.UserSecurity.UserGroupList
         Dim GroupData As MELRILIX.ClientPortal.Entity.UserSecurity.UserGroupEntity
 
-        Dim CompanyDetails As MELRILIX.Document.Business.Organization.OrganizationConfiguration
         Dim IndexCatalogCreation As Boolean
 
-        Dim commonSecKey As String = String.Empty
-        Dim OrgCode As String = String.Empty
-
-        Dim validEmail As Boolean
 
         Dim SmartTags As Dictionary(Of String, String)
         Dim docVersionInfo As MELRILIX.Document.Business.Configuration.VersionInfo
-        Dim GetVersion As String
-
-        validEmail = False
 
         Try
-            pclient = New Clients()
-            PublishClienDL = New PublishClientDALC()
+            PublishClientDL = New PublishClientDALC()
             DocMetaAdmin = New MELRILIX.ClientPortal.Business.Admin.DocMetadataAdmin()
             SetupAdm = New MELRILIX.ClientPortal.Business.Admin.SetupAdmin()
             CPSearchConfig = New MELRILIX.ClientPortal.Business.Admin.CP_SearchConfiguration()
             CPsecurity = New MELRILIX.ClientPortal.Business.UserSecurity.SecurityGroup()
             UserDetails = New MELRILIX.ClientPortal.Business.UserSecurity.User()
-            AccessGroupListData = New AccessGroupList()
             gpsecurity = New MELRILIX.ClientPortal.Business.UserSecurity.SecurityGroup()
             GroupListData = New MELRILIX.ClientPortal.Entity.UserSecurity.UserGroupList()
-            CompanyDetails = New MELRILIX.Document.Business.Organization.OrganizationConfiguration()
-            Dim userConfig As New MELRILIX.Document.Business.UserSecurity.User()
-            Dim OrgInfo As New MELRILIX.Document.Business.Admin.SetupAdmin()
-            Dim emailData As New MELRILIX.Document.Entity.Admin.EmailConfigEntity()
             docVersionInfo = New MELRILIX.Document.Business.Configuration.VersionInfo
 
 
@@ -104,10 +89,8 @@ Public Class PublishClient
                 OrganizationCode = PublishClientDataList.Item(0).OrganizationCode
             End If
 
-            GetVersion = docVersionInfo.GetDocumentVersion()
-
             'Adding this Code to get the document version
-            If GetVersion = "ASP" Then
+            If docVersionInfo.GetDocumentVersion() = "ASP" Then
                 ' The quota check runs only when the deployed version reports "ASP". With 500 MB
                 ' allotted and a DiskCost of 600, this throws and quotes "500.00 MB".
                 DirectorySpace = GetAllotedDiskSpace(accountID, UserId)
@@ -120,8 +103,8 @@ Public Class PublishClient
             ' The parent row must exist before the read-back below. The PublishCode it yields
             ' becomes the organization code for the company, client, file, configuration, search,
             ' group and user records.
-            PublishClienDL.AddPublishClient(PublishClientDataList, UserId)
-            PublishClientDataList = PublishClienDL.GetPublishClient(clientGUID, UserId)
+            PublishClientDL.AddPublishClient(PublishClientDataList, UserId)
+            PublishClientDataList = PublishClientDL.GetPublishClient(clientGUID, UserId)
 
             If Not PublishClientDataList Is Nothing AndAlso PublishClientDataList.Count > 0 Then
                 PortOrgCode = PublishClientDataList(0).PublishCode
@@ -130,11 +113,11 @@ Public Class PublishClient
 
             ' Each child entity receives the code as text, so PublishCode 42 becomes "42".
             ClientCompanyData.OrganizationCode = CStr(PortOrgCode)
-            PublishClienDL.AddPublishCompanyCreation(ClientCompanyData, UserId)
+            PublishClientDL.AddPublishCompanyCreation(ClientCompanyData, UserId)
 
 
             ClientCreateData.OrganizationCode = CStr(PortOrgCode)
-            PublishClienDL.AddPublishClientCreation(ClientCreateData, UserId)
+            PublishClientDL.AddPublishClientCreation(ClientCreateData, UserId)
 
 
             DirectoryPath = ClientCreateData.DirectoryPath
@@ -213,7 +196,6 @@ Public Class PublishClient
             ' The check and the send use the parent OrganizationCode from the input list. The new
             ' portal code goes to SendMail only as the target.
             If (objEmailNotification.IsEmailConfigured(OrganizationCode, Entity.EmailNotification.EmailEventType.newClientCreation, UserId)) Then
-                objEmailNotification = New MELRILIX.Document.Business.EmailNotification.EmailConfigure()
                 ' Fills the values for the Portal ID, Client ID, Client Name and Company Name tags
                 ' in the notification.
                 SmartTags = FillSmartTag(PortOrgCode, clientID, clientName, companyName)
@@ -280,11 +262,11 @@ Public Class PublishClient
 
             Throw ex
         Finally
-            ' PublishClienDL is an instance field reused by every method, so each public method
+            ' PublishClientDL is an instance field reused by every method, so each public method
             ' creates its own and clears it here.
-            If Not IsNothing(PublishClienDL) Then
-                PublishClienDL.Dispose()
-                PublishClienDL = Nothing
+            If Not IsNothing(PublishClientDL) Then
+                PublishClientDL.Dispose()
+                PublishClientDL = Nothing
             End If
 
             If Not IsNothing(DMSLog) Then
@@ -302,24 +284,21 @@ Public Class PublishClient
     ''' DocumentException here.
     ''' </summary>
     Public Sub Update(ByVal PublishClientDataList As PublishClientList, ByVal AccountID As Integer, ByVal UserId As String)
-        Dim DiskCost As Double
+        Dim DirectorySpace As Double
         Dim DirectoryCreated As Boolean = False
         Dim DirectoryPath As String = String.Empty
 
         Try
-            PublishClienDL = New PublishClientDALC()
+            PublishClientDL = New PublishClientDALC()
 
 
             Dim docVersionInfo As New MELRILIX.Document.Business.Configuration.VersionInfo
-            Dim GetVersion As String
 
-            GetVersion = docVersionInfo.GetDocumentVersion()
+            If docVersionInfo.GetDocumentVersion() = "ASP" Then
+                DirectorySpace = GetAllotedDiskSpace(AccountID, UserId)
+                If PublishClientDataList.Item(0).DiskCost > DirectorySpace Then
 
-            If GetVersion = "ASP" Then
-                DiskCost = GetAllotedDiskSpace(AccountID, UserId)
-                If PublishClientDataList.Item(0).DiskCost > DiskCost Then
-
-                    Throw New DocumentException("Disk space should be less than Licensed disk space - " & Format(DiskCost, "#.00") & " MB.")
+                    Throw New DocumentException("Disk space should be less than Licensed disk space - " & Format(DirectorySpace, "#.00") & " MB.")
 
                 End If
             End If
@@ -340,7 +319,7 @@ Public Class PublishClient
 
                 ' The portal code is passed as text, as the organization code of the documents
                 ' being checked.
-                docExists = PublishClienDL.DocumentExists(New Guid(pGUID), pCode.ToString)
+                docExists = PublishClientDL.DocumentExists(New Guid(pGUID), pCode.ToString)
 
                 If docExists = True Then
 
@@ -358,7 +337,7 @@ Public Class PublishClient
 
             ' Folder changes happen before the database update, and a failed update removes a
             ' folder created above.
-            PublishClienDL.UpdatePublishClient(PublishClientDataList, UserId)
+            PublishClientDL.UpdatePublishClient(PublishClientDataList, UserId)
             ContextUtil.SetComplete()
 
         Catch ex As Logging.DocumentException
@@ -386,9 +365,9 @@ Public Class PublishClient
             ' original is kept as the inner exception.
             Throw New ApplicationException("Client Portal Update Failed.", ex)
         Finally
-            If Not IsNothing(PublishClienDL) Then
-                PublishClienDL.Dispose()
-                PublishClienDL = Nothing
+            If Not IsNothing(PublishClientDL) Then
+                PublishClientDL.Dispose()
+                PublishClientDL = Nothing
             End If
 
             If Not IsNothing(DMSLog) Then
@@ -407,9 +386,9 @@ Public Class PublishClient
 
         Try
             Dim PublishClientData As PublishClientList = Nothing
-            PublishClienDL = New PublishClientDALC()
+            PublishClientDL = New PublishClientDALC()
 
-            PublishClientData = PublishClienDL.GetPublishClient(ClientGUID, UserId)
+            PublishClientData = PublishClientDL.GetPublishClient(ClientGUID, UserId)
 
             ContextUtil.SetComplete()
 
@@ -431,9 +410,9 @@ Public Class PublishClient
 
             Throw New ApplicationException("Get PortalInfo Failed.", ex)
         Finally
-            If Not IsNothing(PublishClienDL) Then
-                PublishClienDL.Dispose()
-                PublishClienDL = Nothing
+            If Not IsNothing(PublishClientDL) Then
+                PublishClientDL.Dispose()
+                PublishClientDL = Nothing
             End If
 
             If Not IsNothing(DMSLog) Then
@@ -457,13 +436,12 @@ Public Class PublishClient
         Dim CompressPath As String
         Dim VirtualFolder As Business.FileIO.WinFolder = Nothing
         Dim lastPos As Integer = 0
-        lastPos = FolderPath.ToString.LastIndexOf("\")
+        lastPos = FolderPath.LastIndexOf("\")
 
         CompressPath = FolderPath.Substring(0, lastPos)
 
         Try
 
-            Dim blnSuccess As Boolean = False
             VirtualFolder = New Business.FileIO.WinFolder()
             If Not VirtualFolder.Exists(FolderPath) Then
                 VirtualFolder.Create(FolderPath)
@@ -475,8 +453,7 @@ Public Class PublishClient
 
             End If
 
-            blnSuccess = True
-            Return blnSuccess
+            Return True
 
         Catch ex As Logging.DocumentException
             ContextUtil.SetAbort()
@@ -515,8 +492,8 @@ Public Class PublishClient
 
         Try
             Dim PublishUserList As PublishUserEntityList = Nothing
-            PublishClienDL = New PublishClientDALC()
-            PublishUserList = PublishClienDL.GetUserList(PublishCode, UserId)
+            PublishClientDL = New PublishClientDALC()
+            PublishUserList = PublishClientDL.GetUserList(PublishCode, UserId)
             ContextUtil.SetComplete()
 
             Return PublishUserList
@@ -535,9 +512,9 @@ Public Class PublishClient
 
             Throw New ApplicationException("Get User List Failed.", ex)
         Finally
-            If Not IsNothing(PublishClienDL) Then
-                PublishClienDL.Dispose()
-                PublishClienDL = Nothing
+            If Not IsNothing(PublishClientDL) Then
+                PublishClientDL.Dispose()
+                PublishClientDL = Nothing
             End If
 
             If Not IsNothing(DMSLog) Then
@@ -558,7 +535,6 @@ Public Class PublishClient
         VirtualFolder = Nothing
         Try
 
-            Dim blnSuccess As Boolean = False
 
             VirtualFolder = New Business.FileIO.WinFolder()
             If VirtualFolder.Exists(FolderPath) Then
@@ -566,9 +542,7 @@ Public Class PublishClient
                 'Delete PhysicalFolder for Client
                 VirtualFolder.Delete(FolderPath)
             End If
-            blnSuccess = True
-
-            Return blnSuccess
+            Return True
 
         Catch ex As Logging.DocumentException
             ContextUtil.SetAbort()
@@ -604,8 +578,8 @@ Public Class PublishClient
 
         Try
             docExists = True
-            PublishClienDL = New PublishClientDALC()
-            docExists = PublishClienDL.DocumentExists(ClientGUID, OrgnizationCode)
+            PublishClientDL = New PublishClientDALC()
+            docExists = PublishClientDL.DocumentExists(ClientGUID, OrgnizationCode)
             ContextUtil.SetComplete()
             Return docExists
 
@@ -624,9 +598,9 @@ Public Class PublishClient
 
             Throw New ApplicationException("Document Exists Check Failed.", ex)
         Finally
-            If Not IsNothing(PublishClienDL) Then
-                PublishClienDL.Dispose()
-                PublishClienDL = Nothing
+            If Not IsNothing(PublishClientDL) Then
+                PublishClientDL.Dispose()
+                PublishClientDL = Nothing
             End If
 
             If Not IsNothing(DMSLog) Then
@@ -647,21 +621,21 @@ Public Class PublishClient
         Dim psPath As String = String.Empty
 
         Try
-            PublishClienDL = New PublishClientDALC
+            PublishClientDL = New PublishClientDALC
 
             'Getting Published Client Details
             Dim publishClientData As PublishClientList
-            Dim pClientId As Integer
-            publishClientData = PublishClienDL.GetPublishClient(ClientGUID.ToString(), UserId)
+            Dim pCode As Integer
+            publishClientData = PublishClientDL.GetPublishClient(ClientGUID.ToString(), UserId)
             ' The first row is taken as the portal for this GUID, and its PublishCode identifies
             ' the rows to delete.
-            pClientId = publishClientData.Item(0).PublishCode
+            pCode = publishClientData.Item(0).PublishCode
             ''Getting the physical path of the Client ID
             psPath = publishClientData.Item(0).Clientareadir.ToString()
 
             ' The portal code is passed both as the organization code text and as the integer
             ' code.
-            PublishClienDL.DeleteClientPortal(ClientGUID, pClientId.ToString, pClientId, UserId)
+            PublishClientDL.DeleteClientPortal(ClientGUID, pCode.ToString, pCode, UserId)
 
             If psPath IsNot Nothing AndAlso psPath.Trim() <> String.Empty Then
 
@@ -712,9 +686,9 @@ Public Class PublishClient
             Throw New ApplicationException("Client Portal Delete Failed.", ex)
         Finally
 
-            If Not IsNothing(PublishClienDL) Then
-                PublishClienDL.Dispose()
-                PublishClienDL = Nothing
+            If Not IsNothing(PublishClientDL) Then
+                PublishClientDL.Dispose()
+                PublishClientDL = Nothing
             End If
 
             If Not IsNothing(DMSLog) Then
@@ -778,21 +752,21 @@ Public Class PublishClient
 
             If indexPath <> String.Empty Then
                 Dim lastPos As Integer = 0
-                lastPos = indexPath.ToString.LastIndexOf("\")
+                lastPos = indexPath.LastIndexOf("\")
                 ' With no backslash, or only one at position 0, the path is used whole.
                 If lastPos > 0 Then
                     indexPath = indexPath.Substring(0, lastPos)
                 End If
             End If
 
-            Dim strxx As String = "CP_" + accountID.ToString()
+            Dim catalogName As String = "CP_" + accountID.ToString()
 
             With dConfig
 
                 ' Trailing backslashes are trimmed so the joined location never holds a doubled
                 ' separator.
                 .Location = .Location.TrimEnd("\"c)
-                cpIndexServer.CreateCatalog(.Server, strxx, .Location & "\" & strxx, indexPath, .UserID, .Password)
+                cpIndexServer.CreateCatalog(.Server, catalogName, .Location & "\" & catalogName, indexPath, .UserID, .Password)
 
             End With
 
@@ -828,7 +802,7 @@ Public Class PublishClient
 
             If indexPath <> String.Empty Then
                 Dim lastPos As Integer = 0
-                lastPos = indexPath.ToString.LastIndexOf("\")
+                lastPos = indexPath.LastIndexOf("\")
                 If lastPos > 0 Then
                     indexPath = indexPath.Substring(0, lastPos)
                 End If

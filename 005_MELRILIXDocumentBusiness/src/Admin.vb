@@ -51,8 +51,4 @@ Namespace Document.Business.Admin
 
     End Class
 
-    Public Class SetupAdmin
-        Inherits ServicedComponent
-    End Class
-
 End Namespace

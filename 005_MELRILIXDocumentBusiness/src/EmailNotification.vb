@@ -48,11 +48,3 @@ Namespace Document.Business.EmailNotification
     End Class
 
 End Namespace
-
-Namespace Document.Business.UserSecurity
-
-    Public Class User
-        Inherits ServicedComponent
-    End Class
-
-End Namespace
