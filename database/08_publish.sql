@@ -99,7 +99,7 @@ create table email_configuration (
     primary key (organization_code, event_type)
 );
 
--- #36: one publish record per PublishClientEntity; the serial gives the PublishCode.
+-- one publish record per PublishClientEntity; the serial gives the PublishCode.
 create function spcp_clientportalpublishinsert(xmlinput text) returns void
 language sql as $$
     insert into cp_publish_client (client_guid, client_id, client_name, organization_code, disk_cost, client_area, clientareadir)
@@ -110,7 +110,6 @@ language sql as $$
              client_area boolean path 'ClientArea' default false, clientareadir text path 'Clientareadir') x;
 $$;
 
--- #37
 create function spcp_clientportalpublishupdate(xmlinput text) returns void
 language sql as $$
     update cp_publish_client p
@@ -123,7 +122,6 @@ language sql as $$
     where p.client_guid = x.client_guid;
 $$;
 
--- #38
 create function spcp_clientportalpublishget(clientguid text) returns text
 language sql stable as $$
     select xmlelement(name "ArrayOfPublishClientEntity", xmlagg(
@@ -135,7 +133,6 @@ language sql stable as $$
     from cp_publish_client where client_guid = clientguid::uuid;
 $$;
 
--- #39
 create function spcp_clientportalclientcreation(xmlinput text) returns void
 language sql as $$
     insert into cp_client (organization_code, directory_path)
@@ -143,14 +140,12 @@ language sql as $$
             (xpath('/PublishClientCreateEntity/DirectoryPath/text()', xmlinput::xml))[1]::text);
 $$;
 
--- #40
 create function spcp_clientportalcompanycreation(xmlinput text) returns void
 language sql as $$
     insert into cp_company (organization_code)
     values ((xpath('/PublishCompanyCreateEntity/OrganizationCode/text()', xmlinput::xml))[1]::text);
 $$;
 
--- #41
 create function spcp_clientportaluserslistget(publishcode int) returns text
 language sql stable as $$
     select xmlelement(name "ArrayOfPublishUserEntity", xmlagg(
@@ -160,13 +155,12 @@ language sql stable as $$
     from cp_user where organization_code = publishcode::text;
 $$;
 
--- #42
 create function spcp_clientportaldocumentexists(clientguid uuid, orgnizationcode text) returns boolean
 language sql stable as $$
     select exists (select from cp_document where client_guid = clientguid and organization_code = orgnizationcode);
 $$;
 
--- #43: refuses while the portal holds documents, else removes every record under the code.
+-- refuses while the portal holds documents, else removes every record under the code.
 create function spcp_clientportaldelete(clientguid uuid, organizationcode text, publishcode int) returns void
 language plpgsql as $$
 begin
